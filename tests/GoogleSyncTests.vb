@@ -7,8 +7,6 @@ Public Class GoogleSyncTests
     Public Sub New()
         swglobals.gApplicationExeDirectory = Path.GetDirectoryName(GetType(GoogleSyncTests).Assembly.Location) & "/"
         swglobals.gAccessTokenPath = "/tokens/office.json"
-        ' The library's working directory keeps its backslash: under Mono it has to exist as named.
-        Directory.CreateDirectory(Path.Combine(swglobals.gApplicationExeDirectory, "googlesync\"))
         _log = Path.Combine(swglobals.gApplicationExeDirectory, "googlesync", "googlesync.log")
         File.Delete(_log)
     End Sub
