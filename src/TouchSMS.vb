@@ -316,9 +316,6 @@ Public Class TouchSMS
             byteArray = System.Text.Encoding.UTF8.GetBytes(strParams)
             request.ContentType = "application/form-data"
             request.ContentLength = byteArray.Length
-            streamWriter = request.GetRequestStream()
-            streamWriter.Write(byteArray, 0, byteArray.Length)
-            streamWriter.Close()
             Dim getAccessToken As String
             ' Basic auth uses the access token as the user name and the token id as the
             ' password, joined by a colon and base64-encoded. Encoding.Default is the
@@ -327,6 +324,9 @@ Public Class TouchSMS
             getAccessToken = AccessToken & ":" & TokenID
             getAccessToken = Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(getAccessToken))
             request.Headers("Authorization") = "Basic " & getAccessToken
+            streamWriter = request.GetRequestStream()
+            streamWriter.Write(byteArray, 0, byteArray.Length)
+            streamWriter.Close()
 
             Dim response As System.Net.WebResponse = request.GetResponse()
             streamWriter = response.GetResponseStream()
