@@ -15,7 +15,7 @@ Public Class Twilio
         Dim bResult As Boolean = False
         Dim sResult As String = ""
         Try
-            bResult = Me.GetDeliveryReceipts(Today.ToString("yyyy-MM-dd 00:00:00"), Today.ToString("yyyy-MM-dd 23:59:59"), True)
+            bResult = Me.GetDeliveryReceipts(gTwilioNumber, Today.ToString("yyyy-MM-dd"), True)
 
         Catch ex As Exception
             LastErrorString = ex.ToString & ". Result: " & sResult
