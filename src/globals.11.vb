@@ -613,6 +613,7 @@ Partial Public Class globals
                     sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & TranferAmt.ToString
                     sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
                 End If
+                DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             End If
 
             ' On the first primary payment, an amount moved to the current or next payor is added
