@@ -465,9 +465,7 @@ Partial Public Class globals
             dbHelper.ExecuteNonQuery(gDBConnection2, CommandType.Text, sql)
             I += 1
         End While
-        ' This is appended to the statement still held in sql, so it runs together with that
-        ' statement at the execute below.
-        sql &= " insert into patient_claims_status(claim_id,status, create_employee_id, create_dt) values (" & nClaimId.ToString & ",'Pending'," & gnEmployeeId.ToString & ",dbo.offsetdate(" & gTimeOffset.ToString & "))"
+        sql = "insert into patient_claims_status(claim_id,status, create_employee_id, create_dt) values (" & nClaimId.ToString & ",'Pending'," & gnEmployeeId.ToString & ",dbo.offsetdate(" & gTimeOffset.ToString & "))"
 
         dbHelper.ExecuteNonQuery(gDBConnection2, CommandType.Text, sql)
         gClaimsCreated.Add(nClaimId)
