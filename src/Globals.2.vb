@@ -92,7 +92,7 @@ Partial Public Class globals
             Dim sql As String
             ' The row is always matched on payment_id, whatever TableName is passed.
             sql = "update " + TableName + " set " + ColumnName + " =@pic where payment_id=" + TableId.ToString
-            FileContents = myStream.GetBuffer()
+            FileContents = myStream.ToArray()
             ' The caller's stream is closed by this call.
             myStream.Close()
             Dim cmd As New System.Data.SqlClient.SqlCommand(sql, swglobals.gDBConnection1)
