@@ -26,7 +26,7 @@ Public Class SchedulingTests
     <Fact>
     Public Sub WalkInCheckInBooksTheRoundedSlotThenUpdatesTodaysAppointment()
         Database.Execute("insert into visit_type (visit_type_id, visit_duration) values (9, 20)")
-        Database.Execute("insert into scheduler_settings (walkin_visit_type_id, walkin_appointment_variance, scheduler_time_interval, appt_time_interval) values (9, 5, 15, 45)")
+        Database.Execute("insert into scheduler_settings (walkin_visit_type_id, walkin_appointment_variance, scheduler_time_interval, appt_time_interval) values (9, 14, 15, 45)")
         AddCase(3, 42, providerId:=6)
         AddAppointment(50, 42, Today.AddDays(-1))
         Dim before = Now
@@ -40,7 +40,7 @@ Public Class SchedulingTests
         Dim r = rows(0)
         Assert.Equal({51, 51}, {r(0), r(1)})
         Dim start = CDate(r(2))
-        Assert.Contains(start, {Slot(before, 15, 5), Slot(after, 15, 5)})
+        Assert.Contains(start, {Slot(before, 15, 14), Slot(after, 15, 14)})   ' mostly back to the slot just passed
         Assert.Equal(start.AddMinutes(20), CDate(r(3)))   ' the visit type's duration wins over appt_time_interval
         Assert.Equal({"Unscheduled Visit", "O'Brien, Pat"}, {r(4), r(5)})
         Assert.Contains("<Label Id=""adee27cf-72b0-44b1-ad33-89caceb33f72"" Index=""9"" />", CStr(r(6)))
@@ -61,6 +61,16 @@ Public Class SchedulingTests
         Assert.True(CDate(rows(1)(3)) > Today.AddDays(-2))
         Assert.True(IsDBNull(rows(1)(4)))
         Assert.False(IsDBNull(rows(1)(5)))
+
+        ' With no variance a walk-in goes forward to the next slot.
+        Database.Execute("update scheduler_settings set walkin_appointment_variance = 0")
+        AddCase(4, 43, providerId:=8)
+        before = Now
+        Using boxes As New MessageBoxes
+            globals.AppointmentCheckIn(43, "Lee", 4)
+        End Using
+        start = CDate(Database.Scalar("select start_dt from appointments where patient_id = 43 and provider_id = 8"))
+        Assert.Contains(start, {Slot(before, 15, 0), Slot(Now, 15, 0)})
     End Sub
 
     <Fact>
