@@ -302,7 +302,7 @@ Public Class Twilio
     End Function
     Public Function Encrypt(plainText As String) As String
         Dim sResult As String = ""
-        Dim strParameters As String = "plainText=" & plainText & "&passPhrase=" & "YOUR_PASSPHRASE"
+        Dim strParameters As String = "plainText=" & Uri.EscapeDataString(plainText) & "&passPhrase=" & "YOUR_PASSPHRASE"
         Dim sRequestUrl As String = "http://www.appointments.example/ApptConfirmation/home/encrypt?" & strParameters
 
         Dim client As New System.Net.WebClient
