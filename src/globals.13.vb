@@ -328,9 +328,6 @@ Partial Public Class globals
                 curErrorMessage1 = curErrorMessage1.Replace("<FirstLastName>", thisContact.FirstName & " " & thisContact.LastName)
                 curErrorMessage1 = curErrorMessage1.Replace("<TitleLastName>", thisContact.Title & " " & thisContact.LastName)
 
-                curErrorMessage2 = FixQuotesForSql(curErrorMessage2)
-                curErrorMessage1 = FixQuotesForSql(curErrorMessage1)
-
                 Dim bSent As Boolean = SendTwilioMessage(thisContact.PatientId, 0, gTwilioNumber, thisContact.MobilePhone, curErrorMessage2, curErrorMessage1, curSuccess, DateTime.MinValue, "", "", "")
 
                 ' bday_txt_sent_dt is stamped only after a successful send, and it is what stops a

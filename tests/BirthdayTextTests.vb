@@ -15,7 +15,7 @@ Public Class BirthdayTextTests
         swglobals.gTwilioAuthToken = "token-bday"
         swglobals.gTwilioNumber = "5550009999"
         globals.gBirthdaySubject = "Happy birthday"
-        globals.gBirthdayMsg = "Happy birthday <FirstName>, from all at the clinic"
+        globals.gBirthdayMsg = "Happy birthday <FirstName>, from all at the clinic. We're thinking of you"
         globals.gLogEmailTextReminders = True
     End Sub
 
@@ -53,7 +53,7 @@ Public Class BirthdayTextTests
                 Assert.Empty(boxes.Shown)
             End Using
         Next
-        Assert.Equal({"+15551000001 Happy birthday P1, from all at the clinic", "+15551000002 Happy birthday P2, from all at the clinic", "+15551000003 Happy birthday P3, from all at the clinic"},
+        Assert.Equal({"+15551000001 Happy birthday P1, from all at the clinic. We're thinking of you", "+15551000002 Happy birthday P2, from all at the clinic. We're thinking of you", "+15551000003 Happy birthday P3, from all at the clinic. We're thinking of you"},
                      _web.TwilioSent().Select(Function(m) m.To & " " & m.Body.Trim()).OrderBy(Function(s) s).ToArray())
         Assert.Equal({1, 2, 3, 8}, Database.Rows("select patient_id from patient where year(bday_txt_sent_dt) = @p0 order by patient_id", Today.Year).Select(Function(r) CInt(r(0))).ToArray())
         Assert.Equal(3, CInt(Database.Scalar("select count(*) from scheduler_reminders where success = 'Y' and subject = 'Happy birthday'")))
