@@ -49,6 +49,7 @@ Public Class ConfirmationTests
         Patient(2, "(555) 222-3333")
         Request(1, 11, "5551234567", 1, "Confirm visit 11")
         Request(1, 12, "5551234567", 2, "Confirm visit 12")
+        Request(2, 20, "5552223333", -1, "Confirm past visit 20")
         Request(2, 21, "5552223333", 1, "Confirm visit 21")
         Using boxes As New MessageBoxes
             globals.SendTwilioConfirmationRequest(swglobals.gDBConnection1)
@@ -57,6 +58,7 @@ Public Class ConfirmationTests
                      _web.TwilioSent().Select(Function(m) m.To & " " & m.Body.Trim()).OrderBy(Function(s) s).ToArray())
         Assert.Equal("1|waiting||0", State(11))
         Assert.Equal("0|queued||0", State(12))
+        Assert.Equal("0|null||0", State(20))
         Assert.False(globals.gSendConfirmationTextIsRunning)
 
         PatientAnswers("5551234567", "Yes !")
@@ -69,6 +71,7 @@ Public Class ConfirmationTests
             globals.SendTwilioConfirmationRequest(swglobals.gDBConnection1)
         End Using
         Assert.Equal(3, _web.TwilioSent().Count)
+        Assert.Equal("Confirm visit 12", _web.TwilioSent().Last().Body.Trim())
         Threading.Thread.Sleep(1000) ' Twilio's dates have whole seconds, and a reply is stored once per patient and second.
         PatientAnswers("5551234567", "Maybe later")
         Assert.Equal(2, CInt(Database.Scalar("select count(*) from sms_reply_receipt where patient_id = 1 and status = 'reply'")))
