@@ -19,6 +19,8 @@ Public Class SchedulingTests
     Private Shared Function Slot(t As Date, interval As Integer, variance As Integer) As Date
         Dim top = t.Date.AddHours(t.Hour)
         Dim passed = top.AddMinutes((t.Minute \ interval) * interval)
+        ' After the day's last slot no slot matches and the time stays unrounded (to the second).
+        If passed.AddMinutes(interval).Date > t.Date Then Return t.AddTicks(-(t.Ticks Mod TimeSpan.TicksPerSecond))
         If t = passed OrElse t <= passed.AddMinutes(variance) Then Return passed
         Return passed.AddMinutes(interval)
     End Function
