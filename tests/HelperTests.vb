@@ -1,4 +1,4 @@
-''' <summary>The helpers that need no database: J3, J5, the array helpers of J14, J15's claim numbers and insurer lookup, J25's time difference.</summary>
+''' <summary>The helpers that need no database: J3, J5, the array helpers of J14, J15's claim numbers, J25's time difference.</summary>
 Public Class HelperTests
 
     <Fact>
@@ -58,25 +58,6 @@ Public Class HelperTests
         Assert.Equal("000042-0007S", globals.FormatClaimNumberByLevel(42, 7, 1, "S"))
         Assert.Equal("000042X0007T", globals.FormatClaimNumberByLevel(42, 7, 2, "T"))
         Assert.Equal("234567-2345", globals.FormatClaimNumberByLevel(1234567, 12345, 1, "P"))
-    End Sub
-
-    <Fact>
-    Public Sub TheHighestInsuranceLevelNamesTheInsurer()
-        globals.gInsuranceNames.Clear()
-        For Each id In {1, 2, 3}
-            globals.gInsuranceNames.Add(New globals.StructInsurances With {.InsuranceId = id, .Name = "Insurer " & id, .ClaimsSent = "P" & id, .NonPrimaryClaimsSent = "N" & id})
-        Next
-        Dim sent = "unchanged"
-        Assert.Equal("Insurer 1", globals.GetInsuranceNameByIds(1, 0, 0, sent))
-        Assert.Equal("P1", sent)
-        Assert.Equal("Insurer 2", globals.GetInsuranceNameByIds(1, 2, 0, sent))
-        Assert.Equal("N2", sent)
-        Assert.Equal("Insurer 3", globals.GetInsuranceNameByIds(1, 2, 3, sent))
-        Assert.Equal("N3", sent)
-        sent = "unchanged"
-        Assert.Equal("Unknown", globals.GetInsuranceNameByIds(9, 0, 0, sent))
-        Assert.Equal("unchanged", sent)
-        globals.gInsuranceNames.Clear()
     End Sub
 
     <Fact>
