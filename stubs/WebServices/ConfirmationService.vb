@@ -27,13 +27,7 @@ Partial Public Class StandInServer
     Private ReadOnly answers As New List(Of ConfirmationAnswer)
 
     ''' <summary>The web app's own pass phrase, for the Index links and GetApptResponses (the code sends "YOUR_PASSPHRASE").</summary>
-    Public Property ConfirmationPassPhrase As String = "YOUR_PASSPHRASE"
-
-    Public Function ConfirmationAnswers() As List(Of ConfirmationAnswer)
-        SyncLock gate
-            Return answers.ToList()
-        End SyncLock
-    End Function
+    Private ReadOnly ConfirmationPassPhrase As String = "YOUR_PASSPHRASE"
 
     ''' <summary>Opens the link (as GenerateExternalConfirmationLink made it) and returns the page's HTML.</summary>
     Public Function OpenConfirmationPage(link As String) As String
@@ -153,7 +147,7 @@ Partial Public Class StandInServer
     End Function
 
     ''' <summary>AES-256-CBC; key and IV from Rfc2898DeriveBytes(passPhrase, 16-byte random salt, 1000); salt + cipher as URL-safe base64 without padding.</summary>
-    Public Shared Function EncryptText(plainText As String, passPhrase As String) As String
+    Private Shared Function EncryptText(plainText As String, passPhrase As String) As String
         Dim salt(15) As Byte
         Using rng = RandomNumberGenerator.Create()
             rng.GetBytes(salt)
@@ -170,7 +164,7 @@ Partial Public Class StandInServer
     End Function
 
     ''' <summary>Reverses EncryptText; Nothing when the text is not ours or the pass phrase is wrong.</summary>
-    Public Shared Function TryDecrypt(cipherText As String, passPhrase As String) As String
+    Private Shared Function TryDecrypt(cipherText As String, passPhrase As String) As String
         Try
             Dim b64 = cipherText.Trim().Replace("-"c, "+"c).Replace("_"c, "/"c)
             b64 &= New String("="c, (4 - b64.Length Mod 4) Mod 4)

@@ -21,14 +21,13 @@ Public Class RecordedRequest
     ''' <summary>Basic user name, or Nothing when no Basic credentials came with the request.</summary>
     Public Property AuthUser As String
     Public Property AuthPassword As String
-    Public Property StatusCode As Integer
 End Class
 
 ''' <summary>
 ''' Serves Twilio, TouchSMS and the confirmation web app from memory on http://127.0.0.1:port/.
 ''' Start, register accounts (AddTwilioAccount, AddTouchSmsUser), call Redirect so the code's fixed
 ''' addresses reach this server, then play the patient (TwilioInbound, TouchSmsInbound,
-''' AnswerConfirmation) and read what was sent (TwilioSent, TouchSmsSent, ConfirmationAnswers, Requests).
+''' AnswerConfirmation) and read what was sent (TwilioSent, TouchSmsSent).
 ''' </summary>
 Partial Public Class StandInServer
     Implements IDisposable
@@ -36,14 +35,8 @@ Partial Public Class StandInServer
     Private ReadOnly gate As New Object
     Private listener As HttpListener
     Private loopThread As Thread
-    Private ReadOnly requestLog As New List(Of RecordedRequest)
 
     Public ReadOnly Property Port As Integer
-    Public ReadOnly Property BaseUrl As String
-        Get
-            Return "http://127.0.0.1:" & Port & "/"
-        End Get
-    End Property
     Public ReadOnly Property IsRunning As Boolean
         Get
             Return listener IsNot Nothing AndAlso listener.IsListening
@@ -58,7 +51,7 @@ Partial Public Class StandInServer
         _Port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
         listener = New HttpListener()
-        listener.Prefixes.Add(BaseUrl)
+        listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
         listener.Start()
         loopThread = New Thread(AddressOf AcceptLoop) With {.IsBackground = True, .Name = "StandInServer"}
         loopThread.Start()
@@ -93,13 +86,6 @@ Partial Public Class StandInServer
     ''' <summary>The same address on this server: scheme, host and port replaced, path and query kept as sent.</summary>
     Public Function MapUri(address As Uri) As Uri
         Return New Uri("http://127.0.0.1:" & Port & address.PathAndQuery)
-    End Function
-
-    ''' <summary>Every request received so far, oldest first.</summary>
-    Public Function Requests() As List(Of RecordedRequest)
-        SyncLock gate
-            Return requestLog.ToList()
-        End SyncLock
     End Function
 
     Private Sub AcceptLoop()
@@ -148,10 +134,6 @@ Partial Public Class StandInServer
         Catch ex As Exception
             reply = New Reply With {.Status = 500, .ContentType = "text/plain; charset=utf-8", .Body = ex.ToString()}
         End Try
-        rec.StatusCode = reply.Status
-        SyncLock gate
-            requestLog.Add(rec)
-        End SyncLock
         Try
             Dim bytes = Encoding.UTF8.GetBytes(reply.Body)
             ctx.Response.StatusCode = reply.Status

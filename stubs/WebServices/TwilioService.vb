@@ -28,12 +28,6 @@ Partial Public Class StandInServer
     Private ReadOnly twilioAccounts As New Dictionary(Of String, String)(StringComparer.Ordinal)
     Private ReadOnly twilioMessages As New List(Of TwilioMessage)
 
-    ''' <summary>
-    ''' When True (the default) a created message is answered as "queued" and held as "delivered",
-    ''' with date_sent set. When False it stays "queued" with date_sent null until SetTwilioStatus.
-    ''' </summary>
-    Public Property TwilioAutoDeliver As Boolean = True
-
     Public Sub AddTwilioAccount(accountSid As String, authToken As String)
         SyncLock gate
             twilioAccounts(accountSid) = authToken
@@ -61,13 +55,8 @@ Partial Public Class StandInServer
 
     ''' <summary>Messages the code created (outbound), oldest first; of one account when accountSid is given.</summary>
     Public Function TwilioSent(Optional accountSid As String = Nothing) As List(Of TwilioMessage)
-        Return TwilioMessagesHeld(accountSid).Where(Function(m) m.Direction <> "inbound").ToList()
-    End Function
-
-    ''' <summary>All messages held, inbound and outbound, oldest first.</summary>
-    Public Function TwilioMessagesHeld(Optional accountSid As String = Nothing) As List(Of TwilioMessage)
         SyncLock gate
-            Return twilioMessages.Where(Function(m) accountSid Is Nothing OrElse m.AccountSid = accountSid).ToList()
+            Return twilioMessages.Where(Function(m) m.Direction <> "inbound" AndAlso (accountSid Is Nothing OrElse m.AccountSid = accountSid)).ToList()
         End SyncLock
     End Function
 
@@ -130,10 +119,9 @@ Partial Public Class StandInServer
             .From = If(String.IsNullOrWhiteSpace(fromNumber), Nothing, E164(fromNumber)), .Body = body, .MessagingServiceSid = service,
             .Direction = "outbound-api", .Status = "queued", .DateCreated = now, .DateUpdated = now}
         Dim answer = TwilioJson(m)
-        If TwilioAutoDeliver Then
-            m.Status = "delivered"
-            m.DateSent = now
-        End If
+        ' Answered as queued; held as delivered, with its date_sent (the code can't read a null one).
+        m.Status = "delivered"
+        m.DateSent = now
         SyncLock gate
             twilioMessages.Add(m)
         End SyncLock
