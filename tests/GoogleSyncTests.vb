@@ -9,6 +9,7 @@ Public Class GoogleSyncTests
         swglobals.gAccessTokenPath = "/tokens/office.json"
         _log = Path.Combine(swglobals.gApplicationExeDirectory, "googlesync", "googlesync.log")
         File.Delete(_log)
+        File.Delete(_log & ".lock")
     End Sub
 
     Private Function WaitForRuns(count As Integer) As String()
@@ -38,13 +39,17 @@ Public Class GoogleSyncTests
             Assert.True(globals.RunGoogleSyncConfig("doc@example.com"))
             Assert.Empty(boxes.Shown)
         End Using
+        Dim runs = WaitForRuns(6)
         Assert.Equal({
             "command=1 file=/tokens/office.json appointmentid=17 email=doc@example.com externalid= appstart=2026-12-15 09:00 append=2026-12-15 09:30 debug=on",
-            "command=3 file=/tokens/office.json appointmentid=17 email=doc@example.com externalid=ext-17 debug=on",
-            "command=3 file=/tokens/office.json appointmentid=18 email=doc@example.com externalid=ext-18 debug=on",
+            "command=3 file=/tokens/office.json appointmentid=17 email=doc@example.com externalid=ext-17 debug=on"}, runs.Take(2))
+        ' An update starts its delete and its add at once, so they may finish in either order.
+        Assert.Equal({
             "command=1 file=/tokens/office.json appointmentid=18 email=doc@example.com externalid= appstart=2026-12-16 10:00 append=2026-12-16 10:15 debug=on",
+            "command=3 file=/tokens/office.json appointmentid=18 email=doc@example.com externalid=ext-18 debug=on"}, runs.Skip(2).Take(2).OrderBy(Function(run) run))
+        Assert.Equal({
             "command=4",
-            "command=0 file=/tokens/office.json appointmentid=0 email=doc@example.com externalid= debug=on"}, WaitForRuns(6))
+            "command=0 file=/tokens/office.json appointmentid=0 email=doc@example.com externalid= debug=on"}, runs.Skip(4))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -17,11 +17,13 @@ Public Class SchedulingTests
 
     ''' <summary>The walk-in slot as the comments describe it: back to the slot just passed within the variance, else forward.</summary>
     Private Shared Function Slot(t As Date, interval As Integer, variance As Integer) As Date
+        ' The slots keep the arrival's milliseconds, so arrivals compare with them to the second.
+        t = t.AddTicks(-(t.Ticks Mod TimeSpan.TicksPerSecond))
         Dim top = t.Date.AddHours(t.Hour)
         Dim passed = top.AddMinutes((t.Minute \ interval) * interval)
-        ' After the day's last slot no slot matches and the time stays unrounded (to the second).
-        If passed.AddMinutes(interval).Date > t.Date Then Return t.AddTicks(-(t.Ticks Mod TimeSpan.TicksPerSecond))
-        If t = passed OrElse t <= passed.AddMinutes(variance) Then Return passed
+        ' After the day's last slot no slot matches and the time stays unrounded.
+        If passed.AddMinutes(interval).Date > t.Date Then Return t
+        If t <= passed.AddMinutes(variance) Then Return passed
         Return passed.AddMinutes(interval)
     End Function
 

@@ -6,6 +6,19 @@ Module GoogleInterface
     Sub Main(ByVal args As String())
         ' The library starts it by a path with a backslash in it (googlesync\googleinterface.exe).
         Dim folder = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location.Replace("\"c, Path.DirectorySeparatorChar))
-        File.AppendAllText(Path.Combine(folder, "googlesync.log"), String.Join(" ", args) & Environment.NewLine)
+        ' An update launches two runs at once: a lock file (created only when absent) lets one write at a time.
+        Dim log = Path.Combine(folder, "googlesync.log")
+        For attempt = 1 To 400
+            Try
+                Using New FileStream(log & ".lock", FileMode.CreateNew)
+                End Using
+            Catch ex As IOException
+                Threading.Thread.Sleep(25)
+                Continue For
+            End Try
+            File.AppendAllText(log, String.Join(" ", args) & Environment.NewLine)
+            File.Delete(log & ".lock")
+            Exit For
+        Next
     End Sub
 End Module
