@@ -437,6 +437,7 @@ Partial Public Class globals
                 strCaseStartDt = swglobals.dtNullToEmpty(thisReader(0)).ToString("u").Substring(0, 10)
             Loop
             thisReader.Close()
+            sqlStr = ""
 
 
             If gVisitsLeftCountBy = "Visits" Then

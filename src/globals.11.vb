@@ -43,6 +43,7 @@ Partial Public Class globals
         Dim oAdminDR As SqlDataReader
         Dim nInsurerId As Integer
         Dim bPatientPortion As Boolean
+        Dim bTransferInTotal As Boolean
         Dim sTransCode As String
         Dim sDetailCol As String
         Dim sParty As String = "S"
@@ -150,6 +151,7 @@ Partial Public Class globals
         If TransferParty = "Patient" And PaymentType = "Insurance" And TranferAmt > 0 Then
             nTotalSince = nTotalSince + TranferAmt
             bPatientPortion = True
+            bTransferInTotal = True
         End If
 
         ' nDiff is always the positive gap. Its direction is kept in sIncreaseDecrease, and an
@@ -613,7 +615,7 @@ Partial Public Class globals
                     sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & TranferAmt.ToString
                     sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
                 End If
-                DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
+                If Not bTransferInTotal Then DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             End If
 
             ' On the first primary payment, an amount moved to the current or next payor is added

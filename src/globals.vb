@@ -85,57 +85,57 @@ Partial Public Class globals
     Dim bFri_All_Day As Boolean
     Dim bSat_All_Day As Boolean
 
-        Public ProviderId As Integer
+    Public ProviderId As Integer
 
-        Public Monday As Boolean
-        Public MondayNoBreak As Boolean
-        Public MondayStartTime As TimeSpan
-        Public MondayEndTime As TimeSpan
-        Public MondayBreakStart As TimeSpan
-        Public MondayBreakEnd As TimeSpan
+    Public Monday As Boolean
+    Public MondayNoBreak As Boolean
+    Public MondayStartTime As TimeSpan
+    Public MondayEndTime As TimeSpan
+    Public MondayBreakStart As TimeSpan
+    Public MondayBreakEnd As TimeSpan
 
 
-        Public Tuesday As Boolean
-        Public TuesdayNoBreak As Boolean
-        Public TuesdayStartTime As TimeSpan
-        Public TuesdayEndTime As TimeSpan
-        Public TuesdayBreakStart As TimeSpan
-        Public TuesdayBreakEnd As TimeSpan
+    Public Tuesday As Boolean
+    Public TuesdayNoBreak As Boolean
+    Public TuesdayStartTime As TimeSpan
+    Public TuesdayEndTime As TimeSpan
+    Public TuesdayBreakStart As TimeSpan
+    Public TuesdayBreakEnd As TimeSpan
 
-        Public Wednesday As Boolean
-        Public WednesdayNoBreak As Boolean
-        Public WednesdayStartTime As TimeSpan
-        Public WednesdayEndTime As TimeSpan
-        Public WednesdayBreakStart As TimeSpan
-        Public WednesdayBreakEnd As TimeSpan
+    Public Wednesday As Boolean
+    Public WednesdayNoBreak As Boolean
+    Public WednesdayStartTime As TimeSpan
+    Public WednesdayEndTime As TimeSpan
+    Public WednesdayBreakStart As TimeSpan
+    Public WednesdayBreakEnd As TimeSpan
 
-        Public Thursday As Boolean
-        Public ThursdayNoBreak As Boolean
-        Public ThursdayStartTime As TimeSpan
-        Public ThursdayEndTime As TimeSpan
-        Public ThursdayBreakStart As TimeSpan
-        Public ThursdayBreakEnd As TimeSpan
+    Public Thursday As Boolean
+    Public ThursdayNoBreak As Boolean
+    Public ThursdayStartTime As TimeSpan
+    Public ThursdayEndTime As TimeSpan
+    Public ThursdayBreakStart As TimeSpan
+    Public ThursdayBreakEnd As TimeSpan
 
-        Public Friday As Boolean
-        Public FridayNoBreak As Boolean
-        Public FridayStartTime As TimeSpan
-        Public FridayEndTime As TimeSpan
-        Public FridayBreakStart As TimeSpan
-        Public FridayBreakEnd As TimeSpan
+    Public Friday As Boolean
+    Public FridayNoBreak As Boolean
+    Public FridayStartTime As TimeSpan
+    Public FridayEndTime As TimeSpan
+    Public FridayBreakStart As TimeSpan
+    Public FridayBreakEnd As TimeSpan
 
-        Public Saturday As Boolean
-        Public SaturdayNoBreak As Boolean
-        Public SaturdayStartTime As TimeSpan
-        Public SaturdayEndTime As TimeSpan
-        Public SaturdayBreakStart As TimeSpan
-        Public SaturdayBreakEnd As TimeSpan
+    Public Saturday As Boolean
+    Public SaturdayNoBreak As Boolean
+    Public SaturdayStartTime As TimeSpan
+    Public SaturdayEndTime As TimeSpan
+    Public SaturdayBreakStart As TimeSpan
+    Public SaturdayBreakEnd As TimeSpan
 
-        Public Sunday As Boolean
-        Public SundayNoBreak As Boolean
-        Public SundayStartTime As TimeSpan
-        Public SundayEndTime As TimeSpan
-        Public SundayBreakStart As TimeSpan
-        Public SundayBreakEnd As TimeSpan
+    Public Sunday As Boolean
+    Public SundayNoBreak As Boolean
+    Public SundayStartTime As TimeSpan
+    Public SundayEndTime As TimeSpan
+    Public SundayBreakStart As TimeSpan
+    Public SundayBreakEnd As TimeSpan
 
   End Structure
 
@@ -311,11 +311,11 @@ Partial Public Class globals
     Dim sStartTime As String         '[Time].ToString("HH:mm:ss")  'Same as tSTart as datetime 
     Dim sEndDay As String           '[Date].ToString(gsStandardShortDateFormatting)
     Dim sDescription As String
-        Public Description As String
-        Public WeekDay As String
-        Public StartTime As TimeSpan
-        Public EndTime As TimeSpan
-        Public Color As System.Drawing.Color
+    Public Description As String
+    Public WeekDay As String
+    Public StartTime As TimeSpan
+    Public EndTime As TimeSpan
+    Public Color As System.Drawing.Color
   End Structure
   Public Shared gSchedulerTimeBlocks As New Dictionary(Of String, StructCustomTimeBlock)
 

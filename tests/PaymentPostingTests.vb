@@ -196,5 +196,19 @@ Public Class PaymentPostingTests
         Assert.Equal("10,Writeoff+deductible", Row("select trans_amt, transfer_to from insurance_payment_distribution where trans_code = 'TransferInsWriteoff'"))
         Assert.Equal("10", Row("select writeoff from patient_payment_detail where detail_id = 13"))
         Assert.Equal("Partial", Row("select status from insurance_payments"))
+
+        ' A plain "Patient" transfer is already in the patient's new total, so it reaches the line once: 30 + 35 + 25 is the charge of 90.
+        Line(14, insDue:=90, insBal:=90)
+        Post("P", 1, 14, 30, adjust:=35, transfer:=25, party:="Patient")
+        Assert.Equal("30,0,30,25,25,0,35,0", Row(LineAmounts, 14))
+        ' Reversing its rows and repairing the line, as the host does, leaves 90 again with nothing negative.
+        Database.Execute("update patient_payment_detail set total_amt = 90 where detail_id = 14")
+        For Each r In Database.Rows("select insurance_payment_distrib_id, trans_code from insurance_payment_distribution where detail_id = 14 order by 1")
+            Using New MessageBoxes
+                globals.ReverseInsurancePaymentTrans(CInt(r(0)), CStr(r(1)).Trim())
+            End Using
+        Next
+        globals.ValidateReversedLineItem(1, 14)
+        Assert.Equal("60,90,0,0,0,0,0,0", Row(LineAmounts, 14))
     End Sub
 End Class

@@ -131,6 +131,8 @@ Public Class SchedulingTests
         Assert.Equal({"This patient does not have any visits left for the case selected."}, VisitsLeftMessages("Appointments", 4))
         ' By appointments, case 3 has none used: 12 left.
         Assert.Empty(VisitsLeftMessages("Appointments", 3))
+        ' Counting off (the default): nothing is counted and nothing shown.
+        Assert.Empty(VisitsLeftMessages(Nothing, 3))
     End Sub
 
     <Fact>
