@@ -62,7 +62,7 @@ Partial Public Class globals
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Subject:" & subject & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("body:" & body & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Opening Connection...")
-        internetConnection.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+        internetConnection = CType(gDBConnection1, ICloneable).Clone()
         ' Opened before the Try, so if opening fails the error goes to the caller and no reminder
         ' row is written.
         internetConnection.Open()
@@ -256,7 +256,7 @@ Partial Public Class globals
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Subject:" & subject & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("body:" & body & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Opening Connection...")
-        internetConnection.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+        internetConnection = CType(gDBConnection1, ICloneable).Clone()
         ' Opened before the Try, so if opening fails the error goes to the caller and no reminder
         ' row is written.
         internetConnection.Open()
@@ -304,7 +304,7 @@ Partial Public Class globals
                 sSql = "update appointments set reminder_sent='Y' where appointment_id = " & appointmentId.ToString
                 ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
             End If
-            If gLogEmailTextReminders Then
+            If gLogEmailTextReminders Or (gTextConfirmationEnabled And appointmentId > 0) Then
                 Dim sAppointId As String = "null"
                 Dim sPatId As String = "null"
                 Dim sSuccess As String = "null"
@@ -322,10 +322,10 @@ Partial Public Class globals
                     sErrorLog = "'" & FixQuotesForSql(errorLog) & "'"
                 End If
                 sSql = "insert into scheduler_reminders (message_id, patient_id, appointment_id, recipient, subject, message, message_dt, success, error_log) values (" & sMsgId & "," & sPatId.ToString & "," & sAppointId.ToString & ",'" & recipient & "','" & subject & "','" & body & "', dbo.offsetdate(" & gTimeOffset.ToString & ")," & sSuccess & "," & sErrorLog & ")"
-                ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
+                If gLogEmailTextReminders Then ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
 
-                ' This insert sits inside the gLogEmailTextReminders block, so a confirmation
-                ' request is queued only when reminder logging is also on.
+                ' The confirmation request is queued whether or not reminder logging is on; only
+                ' the log row above depends on it.
                 If gTextConfirmationEnabled And appointmentId > 0 Then
                     sSql = "INSERT INTO confirmation_request ("
                     sSql &= " patient_id "

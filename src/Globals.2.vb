@@ -166,7 +166,7 @@ Partial Public Class globals
         If gLogEmailTextReminders And swglobals.gSystemDebugLevel Then swglobals.LogErrorToFile("Opening Connection...")
         ' This separate connection is opened outside Try, so a failure to open it reaches the
         ' caller as an exception instead of a False return, and nothing is logged.
-        objNewConn.ConnectionString = swglobals.gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+        objNewConn = CType(swglobals.gDBConnection1, ICloneable).Clone()
         objNewConn.Open()
 
         Try

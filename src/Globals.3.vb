@@ -32,7 +32,7 @@ Partial Public Class globals
             LogErrorToFile(p.Arguments)
             ' Process.Start returns once the tool is launched, so success here means only that it
             ' started, not that the calendar changed.
-            Process.Start(p)
+            Process.Start(p)?.Dispose()
 
             succeeded = True
             Return
@@ -66,7 +66,7 @@ Partial Public Class globals
             LogErrorToFile("START GoogleSync")
             LogErrorToFile(p.FileName)
             LogErrorToFile(p.Arguments)
-            Process.Start(p)
+            Process.Start(p)?.Dispose()
 
             succeeded = True
             Return
@@ -239,7 +239,7 @@ Partial Public Class globals
             LogErrorToFile("START GoogleSync")
             LogErrorToFile(p.FileName)
             LogErrorToFile(p.Arguments)
-            Process.Start(p)
+            Process.Start(p)?.Dispose()
 
             RunGoogleSyncQueue = True
         Catch ex As Exception

@@ -407,7 +407,7 @@ Partial Public Class globals
                 sql &= " and payment_dt = (select payment_dt from patient_payment where payment_id = " & PaymentIdsInClaim(I).ToString & ") "
                 sql &= " and b.ins_resp_type = 'Copay' and allocated_to_claim is null"
                 oDr = dbHelper.ExecuteReader(gDBConnection2, CommandType.Text, sql)
-                If oDr.Read Then
+                While oDr.Read
                     TotPaid += decNullToZero(oDr.Item(0))
                     '        'Remove from the balance for the PAT bal section of the claim
                     TotOpenCopayAmt -= decNullToZero(oDr.Item(0))
@@ -431,7 +431,7 @@ Partial Public Class globals
                     sql = "update patient_payment_detail set allocated_to_claim = 'Y', allocated_to_claim_id = " & nClaimId.ToString & _
                         " where payment_id = " & intNullToEmpty(oDr.Item("payment_id")).ToString & " and detail_id = " & intNullToEmpty(oDr.Item("detail_id")).ToString
                     dbHelper.ExecuteNonQuery(gDBConnection3, CommandType.Text, sql)
-                End If
+                End While
                 oDr.Close()
             Next
         End If

@@ -87,9 +87,9 @@ Public Class TouchSMS
         Dim stringRef As String = ""
 
         URI = "https://platform.touchsms.com.au/rest/v1/messages"
-        params = "number=" & number & "&message=" & message
-        If Not senderID = "" Then params &= "&senderid=" & senderID
-        If Not reference = "" Then params &= "&reference=" & reference
+        params = "number=" & WebUtility.UrlEncode(number) & "&message=" & WebUtility.UrlEncode(message)
+        If Not senderID = "" Then params &= "&senderid=" & WebUtility.UrlEncode(senderID)
+        If Not reference = "" Then params &= "&reference=" & WebUtility.UrlEncode(reference)
         Try
             If (gLogEmailTextReminders And gSystemDebugLevel) Then
                 LogErrorToFile("TouchSMS.SendMessage...")
@@ -150,20 +150,19 @@ Public Class TouchSMS
             If Not responseString = "" Then FDRResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
 
             If FDRResponse.code = "200" Then
-                cnnDB.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+                cnnDB = CType(gDBConnection1, ICloneable).Clone()
                 cnnDB.Open()
                 For Each message In FDRResponse.inbounds
                     If Not message.reference = "" Then
                         ' References are expected as "patient_appointment", so "12_345" gives
                         ' patient 12 and appointment 345. A reference without an underscore
-                        ' makes temp(1) throw, and the shared Catch then ends the loop for all
-                        ' remaining messages.
+                        ' has no appointment part, which is stored as "0" like an empty one.
                         temp = message.reference.Split("_")
                         patient_id = temp(0)
                         ' An empty part, as in "_345", is stored as "0" rather than as an
                         ' empty string.
                         If patient_id = "" Then patient_id = "0"
-                        appointment_id = temp(1)
+                        appointment_id = If(temp.Length > 1, temp(1), "")
                         If appointment_id = "" Then appointment_id = "0"
                         sms_status = ""
                         content = message.content
@@ -248,14 +247,14 @@ Public Class TouchSMS
                     Exit Try
                 End If
 
-                cnnDB.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+                cnnDB = CType(gDBConnection1, ICloneable).Clone()
                 cnnDB.Open()
                 For Each message In FDRResponse.reports
                     If Not message.reference = "" Then
                         temp = message.reference.Split("_")
                         patient_id = temp(0)
                         If patient_id = "" Then patient_id = "0"
-                        appointment_id = temp(1)
+                        appointment_id = If(temp.Length > 1, temp(1), "")
                         If appointment_id = "" Then appointment_id = "0"
                         sms_status = message.status
                         create_dt = message.created.date.ToString("u").Substring(0, 19)
@@ -314,7 +313,7 @@ Public Class TouchSMS
             strParams = parameters
 
             byteArray = System.Text.Encoding.UTF8.GetBytes(strParams)
-            request.ContentType = "application/form-data"
+            request.ContentType = "application/x-www-form-urlencoded"
             request.ContentLength = byteArray.Length
             Dim getAccessToken As String
             ' Basic auth uses the access token as the user name and the token id as the

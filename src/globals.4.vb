@@ -172,8 +172,8 @@ Partial Public Class globals
                         Do While reader_Insu.Read
                             strPhoneNo = swglobals.sNullToEmpty(reader_Insu.Item("phone_1"))
                             ' Parentheses become spaces, which never turns a non-empty number into
-                            ' an empty one. The test below therefore only catches an empty
-                            ' phone_1.
+                            ' an empty one. The test below therefore checks phone_1 itself for the
+                            ' blank mask "(___) ___-____".
                             strPhoneNo = strPhoneNo.Replace("(", " ")
                             strPhoneNo = strPhoneNo.Replace(")", " ")
                             ' insured_name is last_name + ' ' + first_name, so two empty names
@@ -193,7 +193,7 @@ Partial Public Class globals
                             If swglobals.sNullToEmpty(reader_Insu.Item("zip")) = "" Then
                                 InsertClaimError(ListOfClaims(i), "Insured Zip is missing", blnResult)
                             End If
-                            If strPhoneNo = "" Then
+                            If strPhoneNo = "" Or swglobals.sNullToEmpty(reader_Insu.Item("phone_1")) = "(___) ___-____" Then
                                 InsertClaimError(ListOfClaims(i), "Insured Phone Number is missing", blnResult)
                             End If
                             If swglobals.dtNullToEmpty(reader_Insu.Item("date_of_birth")).Year = 1 Then
@@ -386,8 +386,9 @@ Partial Public Class globals
                 Do While reader.Read
                     blnServices = True
                     ' first_name + ' ' + last_name yields a single space when both names are
-                    ' empty, so that value is treated as a missing name.
-                    If swglobals.sNullToEmpty(reader.Item("provider_name")) = " " Then
+                    ' empty, and null when either is null, so both values are treated as a
+                    ' missing name.
+                    If swglobals.sNullToEmpty(reader.Item("provider_name")) = "" Or swglobals.sNullToEmpty(reader.Item("provider_name")) = " " Then
                         InsertClaimError(ListOfClaims(i), "Provider Name is missing", blnResult)
                     End If
                     If swglobals.sNullToEmpty(reader.Item("npi")) = "" Then

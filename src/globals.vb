@@ -438,8 +438,9 @@ Partial Public Class globals
 
       ' Minutes is the number of slots in one hour, e.g. a 15-minute interval gives 4. The result
       ' is rounded to Integer, so an interval that does not divide 60 leaves the end of the hour
-      ' without a slot: 25 gives slots at :00, :25 and :50 only.
-      Minutes = 60 / tmInterval.TotalMinutes
+      ' without a slot: 25 gives slots at :00, :25 and :50 only. With no interval (no settings
+      ' row) Minutes stays 0 and the walk-in keeps the current time.
+      If tmInterval.TotalMinutes > 0 Then Minutes = 60 / tmInterval.TotalMinutes
       dtEnd = dtNext
       ' Subtracting minutes and then seconds puts dtEnd at the top of the current hour, the first
       ' candidate slot; milliseconds are not cleared.
@@ -590,7 +591,7 @@ Partial Public Class globals
       Next
     ElseIf patientId = 0 And CreateInCurrentSelectedTab Then
       tabExists = True
-      tabId = gMdiMainTab.SelectedTab.TabIndex
+      tabId = gMdiMainTab.SelectedIndex
     End If
 
     If Not tabExists Then

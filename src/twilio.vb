@@ -37,7 +37,7 @@ Public Class Twilio
         sRequestUrl = "https://api.twilio.com/2010-04-01/Accounts/" & AccountSID & "/Messages.json"
 
         sAppConfirmationMsg = ""
-        strParameters = "To=+1" & number & "&Body=" & message & " " & sAppConfirmationMsg
+        strParameters = "To=+1" & number & "&Body=" & Uri.EscapeDataString(message & " " & sAppConfirmationMsg)
         If TwilioNo <> "" Then
             strParameters &= "&From=+1" & TwilioNo & "&MessagingServiceSid=YOUR_MESSAGING_SERVICE_SID"
         End If
@@ -47,7 +47,7 @@ Public Class Twilio
                 LogErrorToFile("From: " & TwilioNo)
                 LogErrorToFile("To: " & number)
             End If
-            sResult = getPostResponse(sRequestUrl, strParameters, sResult)
+            sResult = getPostResponse(sRequestUrl, strParameters, LastErrorString)
             If gLogEmailTextReminders And gSystemDebugLevel Then
                 LogErrorToFile("Executed SendMessage...")
             End If
@@ -98,7 +98,7 @@ Public Class Twilio
 
             If oTwilioJson.Messages.Length > 0 Then
 
-                oConnection.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+                oConnection = CType(gDBConnection1, ICloneable).Clone()
                 oConnection.Open()
                 For Each item As Twilio.Messages In oTwilioJson.Messages
                     If item.body <> "" Then
@@ -208,7 +208,7 @@ Public Class Twilio
 
         Dim client As New System.Net.WebClient
         Dim oConnection As New SqlConnection
-        oConnection.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+        oConnection = CType(gDBConnection1, ICloneable).Clone()
         Try
             sResult = client.DownloadString(New Uri(sRequestUrl))
         Catch ex As System.Net.WebException
@@ -257,12 +257,14 @@ Public Class Twilio
 
                 Catch ex As Exception
                     Console.WriteLine(ex.ToString)
+                    LastErrorString = ex.ToString
 
                 End Try
             Next
 
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
+            LastErrorString = ex.ToString
 
         Finally
             oConnection.Close()
@@ -356,7 +358,7 @@ Public Class Twilio
                 If bValidationRoutinOnly = True Then
                     Return True
                 End If
-                oConnection.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+                oConnection = CType(gDBConnection1, ICloneable).Clone()
                 oConnection.Open()
                 For Each item As Twilio.Messages In oTwilioJson.Messages
                     If item.body <> "" And item.error_code <> Nothing Then
@@ -390,6 +392,7 @@ Public Class Twilio
             If gSystemDebugLevel Then
                 LogErrorToFile("Twilio: End GetOutboundStatusReceipts")
             End If
+            GetOutboundStatusReceipts = True
         Catch ex As Exception
             LastErrorString = ex.ToString & ". Result: " & sResult
 
@@ -429,7 +432,7 @@ Public Class Twilio
                 If bValidationRoutinOnly = True Then
                     Return True
                 End If
-                oConnection.ConnectionString = gDBConnection1.ConnectionString & ";Password=YOUR_DB_PASSWORD"
+                oConnection = CType(gDBConnection1, ICloneable).Clone()
                 oConnection.Open()
                 For Each item As Twilio.Messages In oTwilioJson.Messages
                     If item.body <> "" Then
@@ -446,6 +449,7 @@ Public Class Twilio
                 Next
 
             End If
+            GetDeliveryReceipts = True
 
         Catch ex As Exception
             LastErrorString = ex.ToString & ". Result: " & sResult
@@ -477,7 +481,7 @@ Public Class Twilio
                 stream.Write(data, 0, data.Length)
             End Using
 
-            Dim response As String = request.GetResponse().ToString()
+            request.GetResponse().Close()
             Return True
         Catch ex As Exception
             result = "Error on web service request: " & ex.ToString()

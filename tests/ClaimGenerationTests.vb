@@ -122,18 +122,18 @@ Public Class ClaimGenerationTests
         Payment(10, 1, "2026-03-02", 100)
         Database.Execute("update patient_payment set pat_payments = 30, pat_balance = 15 where payment_id = 10")
         Database.Execute("insert into patient_payment_detail (detail_id, payment_id, cpt_code_id, amt, ins_resp_type) values (91, 10, 3, 30, 'Copay')")
-        ' Payment 11, same date, nothing billable: a 10 copay not yet on any claim.
+        ' Payment 11, same date, nothing billable: a 10 and a 5 copay not yet on any claim.
         Payment(11, 1, "2026-03-02")
-        Database.Execute("insert into patient_payment_detail (detail_id, payment_id, cpt_code_id, amt, ins_resp_type) values (92, 11, 3, 10, 'Copay')")
+        Database.Execute("insert into patient_payment_detail (detail_id, payment_id, cpt_code_id, amt, ins_resp_type) values (92, 11, 3, 10, 'Copay'), (93, 11, 3, 5, 'Copay')")
         Visit(1, 1, "2026-03-02", {1})
 
         Assert.Equal(1, Generate())
-        Assert.Equal({"100.00 60.00 55.00 5.00 40.00 40.00"}, Database.Rows("select total_amt, balance, ins_balance, pat_balance, pat_payments, payments from patient_claims").Select(
+        Assert.Equal({"100.00 55.00 55.00 0.00 45.00 45.00"}, Database.Rows("select total_amt, balance, ins_balance, pat_balance, pat_payments, payments from patient_claims").Select(
                      Function(r) String.Join(" ", r.Select(Function(v) CDec(v).ToString("0.00")))))
-        Assert.Equal({"10 0 0 0 30.00 PatCoPayment 4", "10 92 11 92 10.00 PatCoPayment 4"}, Database.Rows(
+        Assert.Equal({"10 0 0 0 30.00 PatCoPayment 4", "10 92 11 92 10.00 PatCoPayment 4", "10 93 11 93 5.00 PatCoPayment 4"}, Database.Rows(
                      "select payment_id, detail_id, orig_payment_id, orig_detail_id, trans_amt, trans_code, create_employee_id, claim_id from insurance_payment_distribution order by trans_amt desc").Select(
                      Function(r) $"{r(0)} {r(1)} {If(IsDBNull(r(2)), 0, r(2))} {If(IsDBNull(r(3)), 0, r(3))} {CDec(r(4)):0.00} {r(5)} {r(6)}"))
-        Assert.Equal({"91 1", "92 1"}, Database.Rows("select detail_id, allocated_to_claim_id from patient_payment_detail where allocated_to_claim = 'Y' order by 1").Select(Function(r) $"{r(0)} {r(1)}"))
+        Assert.Equal({"91 1", "92 1", "93 1"}, Database.Rows("select detail_id, allocated_to_claim_id from patient_payment_detail where allocated_to_claim = 'Y' order by 1").Select(Function(r) $"{r(0)} {r(1)}"))
     End Sub
 
     <Fact>

@@ -44,12 +44,19 @@ Public Class PatientTabTests
         Assert.Same(tab, second.Parent)
         Assert.Equal(New Point(CInt(tab.ClientRectangle.Width / 2 - 1000), 0), second.Location)
 
+        globals.AddNewTabPage(New Form, "Lee", 43, False)
         strip.SelectedIndex = 1
         tab.Controls.Remove(first)
-        Assert.Equal(2, strip.TabCount)
+        Assert.Equal(3, strip.TabCount)
         tab.Controls.Remove(second)
-        Assert.Equal(1, strip.TabCount)
+        Assert.Equal(2, strip.TabCount)
         Assert.Equal("Schedule", strip.TabPages(0).Text)
+
+        ' The selected tab is reused by its place in the strip, which its TabIndex no longer gives.
+        strip.SelectedIndex = 1
+        Dim third As New Form
+        globals.AddNewTabPage(third, Nothing, 0, True)
+        Assert.Same(strip.TabPages(1), third.Parent)
     End Sub
 
     <Fact>

@@ -78,14 +78,17 @@ Public Class SchedulingTests
     End Sub
 
     <Fact>
-    Public Sub WalkInCheckInWithoutSchedulerSettingsShowsItsMessageAndBooksNothing()
+    Public Sub WalkInCheckInWithoutSchedulerSettingsBooksTheCurrentTimeWithTheDefaults()
         Database.Execute("insert into visit_type (visit_type_id, visit_duration) values (9, 20)")
         AddCase(3, 42, providerId:=6)
+        Dim before = Now.AddSeconds(-1)   ' start_dt keeps whole seconds
         Using boxes As New MessageBoxes
             globals.AppointmentCheckIn(42, "Pat", 3)
-            Assert.Equal("ERROR!! Failed to check in patient.", boxes.Shown.First())
+            Assert.Empty(boxes.Shown)
         End Using
-        Assert.Equal(0, CInt(Database.Scalar("select count(*) from appointments")))
+        Dim r = Database.Rows("select start_dt, end_dt, provider_id, visit_type_id from appointments").Single()
+        Assert.InRange(CDate(r(0)), before, Now)
+        Assert.Equal({r(0), 6, 5}, {r(1), r(2), r(3)})
     End Sub
 
     <Fact>

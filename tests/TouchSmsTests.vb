@@ -17,19 +17,20 @@ Public Class TouchSmsTests
         Database.Execute("insert into appointments (appointment_id, patient_id) values (346, 13)")
     End Sub
 
-    Private Shared Function Send(patientId As Integer, appointmentId As Integer, recipient As String) As Boolean
+    Private Shared Function Send(patientId As Integer, appointmentId As Integer, recipient As String, Optional body As String = "Your visit is tomorrow") As Boolean
         Using boxes As New MessageBoxes
-            Return globals.SendTouchSMSMessage(patientId, appointmentId, "Clinic", recipient, "Reminder", "Your visit is tomorrow", True)
+            Return globals.SendTouchSMSMessage(patientId, appointmentId, "Clinic", recipient, "Reminder", body, True)
         End Using
     End Function
 
     <Fact>
     Public Sub AReminderIsSentToTheNumberBeforeTheAtMarkedAndLogged()
-        Assert.True(Send(12, 345, "0412345678@sms.example"))
+        Const Body As String = "Your visit is tomorrow & costs 50% + tax = $20"
+        Assert.True(Send(12, 345, "0412345678@sms.example", Body))
         Dim sent = _web.TouchSmsSent().Single()
-        Assert.Equal({"0412345678", "Your visit is tomorrow", "Clinic", "12_345"}, {sent.Number, sent.Message, sent.SenderId, sent.Reference})
+        Assert.Equal({"0412345678", Body, "Clinic", "12_345"}, {sent.Number, sent.Message, sent.SenderId, sent.Reference})
         Assert.Equal("Y", Database.Scalar("select reminder_sent from appointments where appointment_id = 345"))
-        Assert.Equal(New Object() {12, 345, "0412345678", "Reminder", "Your visit is tomorrow", "Y", DBNull.Value},
+        Assert.Equal(New Object() {12, 345, "0412345678", "Reminder", Body, "Y", DBNull.Value},
                      Database.Rows("select patient_id, appointment_id, recipient, subject, message, success, error_log from scheduler_reminders").Single())
     End Sub
 
@@ -49,10 +50,11 @@ Public Class TouchSmsTests
     Public Sub RepliesAreStoredAndOnlyYesOrNoSetTheAppointmentsStatus()
         _web.TouchSmsInbound("0412345678", "YES", "12_345")
         _web.TouchSmsInbound("0412000000", " no", "13_346")
+        _web.TouchSmsInbound("0412999999", "hello", "14")
         Dim sms As New TouchSMS("token", "token-id")
         sms.GetMessages(Start, Finish)
         Assert.Null(sms.LastErrorString)
-        Assert.Equal({"12 345 reply YES", "13 346 reply  no"}, Database.Rows("select patient_id, appointment_id, status, msg_content from sms_reply_receipt order by patient_id").Select(Function(r) String.Join(" ", r)))
+        Assert.Equal({"12 345 reply YES", "13 346 reply  no", "14 0 reply hello"}, Database.Rows("select patient_id, appointment_id, status, msg_content from sms_reply_receipt order by patient_id").Select(Function(r) String.Join(" ", r)))
         Assert.Equal({"yes", ""}, Database.Rows("select sms_status from appointments order by appointment_id").Select(Function(r) swglobals.sNullToEmpty(r(0))))
     End Sub
 
@@ -62,8 +64,9 @@ Public Class TouchSmsTests
         Assert.True(Send(13, 346, "0412000000"))
         _web.SetTouchSmsStatus("13_346", "failed")
         Dim sms As New TouchSMS("token", "token-id")
+        Assert.True(CBool(sms.SendMessage("0412111111", "Hi", "Clinic", "14")))
         sms.GetDeliveryReceipts(Start, Finish)
-        Assert.Equal({"12 345 delivered", "13 346 failed"}, Database.Rows("select patient_id, appointment_id, status from sms_reply_receipt order by patient_id").Select(Function(r) String.Join(" ", r)))
+        Assert.Equal({"12 345 delivered", "13 346 failed", "14 0 delivered"}, Database.Rows("select patient_id, appointment_id, status from sms_reply_receipt order by patient_id").Select(Function(r) String.Join(" ", r)))
         Assert.Equal({"delivered", "failed"}, Database.Rows("select sms_status from appointments order by appointment_id").Select(Function(r) r(0)))
     End Sub
 

@@ -18,9 +18,11 @@ Public Class TwilioTests
         Database.Execute("insert into appointments (appointment_id, patient_id) values (345, 12)")
     End Sub
 
+    Private Const Body As String = "See you at 9 & bring 50% + ID"
+
     Private Shared Function Send(Optional apptTime As Date = Nothing) As Boolean
         Using boxes As New MessageBoxes
-            Return globals.SendTwilioMessage(12, 345, "2025550100", "2025550123@txt.example", "Reminder", "See you at 9", True, apptTime)
+            Return globals.SendTwilioMessage(12, 345, "2025550100", "2025550123@txt.example", "Reminder", Body, True, apptTime)
         End Using
     End Function
 
@@ -32,7 +34,7 @@ Public Class TwilioTests
     Public Sub AReminderIsSentAndLoggedAndARefusedOneLogsTheError()
         Assert.True(Send())
         Dim sent = _web.TwilioSent().Single()
-        Assert.Equal({"+12025550123", "+12025550100", "See you at 9"}, {sent.To, sent.From, sent.Body.TrimEnd()})
+        Assert.Equal({"+12025550123", "+12025550100", Body}, {sent.To, sent.From, sent.Body.TrimEnd()})
         Assert.Equal("Y", Database.Scalar("select reminder_sent from appointments"))
         Assert.Equal(New Object() {12, 345, "2025550123", "Y", DBNull.Value}, Database.Rows("select patient_id, appointment_id, recipient, success, error_log from scheduler_reminders").Single())
 
@@ -50,11 +52,13 @@ Public Class TwilioTests
     <Fact>
     Public Sub WithTextConfirmationTheReminderIsQueuedNotSent()
         globals.gTextConfirmationEnabled = True
+        globals.gLogEmailTextReminders = False
         Dim appt = Today.AddDays(1).AddHours(9)
         Assert.True(Send(appt))
         Assert.Empty(_web.TwilioSent())
         Assert.Equal("Y", Database.Scalar("select reminder_sent from appointments"))
-        Assert.Equal(New Object() {12, 345, 0, 0, "See you at 9", "2025550123", appt, -1},
+        Assert.Equal(0, Database.Scalar("select count(*) from scheduler_reminders"))
+        Assert.Equal(New Object() {12, 345, 0, 0, Body, "2025550123", appt, -1},
                      Database.Rows("select patient_id, appointment_id, request_sent, response_received, request_msg, mobile, appt_date, msg_id from confirmation_request").Single())
     End Sub
 
@@ -77,6 +81,7 @@ Public Class TwilioTests
 
     <Fact>
     Public Sub TheAccountCheckTakesOnlyGoodCredentials()
+        Assert.True(CBool(New Twilio("AC1", "token").ValidateUserPass()))   ' no message today yet
         _web.TwilioInbound("2025550123", "2025550100", "Thanks")
         Assert.True(CBool(New Twilio("AC1", "token").ValidateUserPass()))
         Assert.False(CBool(New Twilio("AC1", "wrong").ValidateUserPass()))

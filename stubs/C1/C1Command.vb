@@ -13,23 +13,12 @@ Namespace C1.Win.C1Command
         End Sub
     End Class
 
-    ''' <summary>A tab page with its own tab colours; TabIndex is its position in the strip.</summary>
+    ''' <summary>A tab page with its own tab colours.</summary>
     Public Class C1DockingTabPage
         Inherits TabPage
 
         Public Property TabBackColor As Color
         Public Property TabBackColorSelected As Color
-
-        Public Shadows Property TabIndex As Integer
-            Get
-                Dim strip = TryCast(Parent, TabControl)
-                If strip Is Nothing Then Return MyBase.TabIndex
-                Return strip.TabPages.IndexOf(Me)
-            End Get
-            Set(value As Integer)
-                MyBase.TabIndex = value
-            End Set
-        End Property
     End Class
 
 End Namespace

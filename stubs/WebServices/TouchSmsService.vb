@@ -87,14 +87,14 @@ Partial Public Class StandInServer
     End Function
 
     Private Function TouchSend(rec As RecordedRequest) As Reply
-        ' The code sends name=value pairs (Content-Type "application/form-data"); a JSON body is read too.
+        ' A JSON body is read, and name=value pairs only under the form content type, as web servers do.
         Dim f As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim body = If(rec.Body, "").Trim()
         If body.StartsWith("{") Then
             For Each p In JObject.Parse(body).Properties()
                 f(p.Name) = p.Value.ToString()
             Next
-        Else
+        ElseIf If(rec.ContentType, "").StartsWith("application/x-www-form-urlencoded", StringComparison.OrdinalIgnoreCase) Then
             f = ParseForm(body)
         End If
         Dim number As String = Nothing, message As String = Nothing, senderId As String = Nothing, reference As String = Nothing
