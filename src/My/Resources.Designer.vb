@@ -1,0 +1,45 @@
+Namespace My.Resources
+
+	<Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
+	 Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+	 Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+	Friend Module Resources
+		
+		Private resourceMan As Global.System.Resources.ResourceManager
+		
+		Private resourceCulture As Global.System.Globalization.CultureInfo
+		
+		'<summary>
+		'  Returns the cached ResourceManager instance used by this class.
+		'</summary>
+		<Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+		Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+			Get
+				' The ResourceManager is created on first use and then cached. The base name must
+				' match the embedded resource name, or lookups throw
+				' MissingManifestResourceException.
+				If Object.ReferenceEquals(resourceMan, Nothing) Then
+					Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("SchedulerGlobals.Resources", GetType(Resources).Assembly)
+					resourceMan = temp
+				End If
+				Return resourceMan
+			End Get
+		End Property
+		
+		'<summary>
+		'  Overrides the current thread's CurrentUICulture property for all
+		'  resource lookups using this strongly typed resource class.
+		'</summary>
+		<Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+		Friend Property Culture() As Global.System.Globalization.CultureInfo
+			Get
+				' This is Nothing until set, and a Nothing culture makes lookups use the current
+				' thread's UI culture.
+				Return resourceCulture
+			End Get
+			Set
+				resourceCulture = value
+			End Set
+		End Property
+	End Module
+End Namespace
