@@ -1,7 +1,7 @@
 Imports SchedulerGlobals
 Imports WebServices
 
-''' <summary>J23: birthday texts, for each of the three settings, once a year.</summary>
+''' <summary>Birthday texts, for each of the three settings, once a year.</summary>
 Public Class BirthdayTextTests
     Implements IDisposable
 

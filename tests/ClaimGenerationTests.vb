@@ -1,6 +1,6 @@
 Imports SchedulerGlobals
 
-''' <summary>J14: GeneratePatientClaims turns unclaimed billable payment lines into Pending claims through CreateClaim.</summary>
+''' <summary>GeneratePatientClaims turns unclaimed billable payment lines into Pending claims through CreateClaim.</summary>
 Public Class ClaimGenerationTests
     Private _detailId As Integer
 

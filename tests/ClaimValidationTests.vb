@@ -1,6 +1,6 @@
 Imports SchedulerGlobals
 
-''' <summary>J13: ValidateClaims records one patient_claims_errors row per missing item and flags the claim.</summary>
+''' <summary>ValidateClaims records one patient_claims_errors row per missing item and flags the claim.</summary>
 Public Class ClaimValidationTests
 
     Public Sub New()

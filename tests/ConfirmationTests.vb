@@ -1,7 +1,7 @@
 Imports SchedulerGlobals
 Imports WebServices
 
-''' <summary>J21, J22: appointment confirmation by text and through the web page.</summary>
+''' <summary>Appointment confirmation by text and through the web page.</summary>
 Public Class ConfirmationTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>J11: each Google sync command launches the sync tool with its arguments.</summary>
+''' <summary>Each Google sync command launches the sync tool with its arguments.</summary>
 Public Class GoogleSyncTests
     Implements IDisposable
 

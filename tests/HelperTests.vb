@@ -1,4 +1,4 @@
-''' <summary>The helpers that need no database: J3, J5, the array helpers of J14, J15's claim numbers, J25's time difference.</summary>
+''' <summary>The helpers that need no database: text and stream conversions, collection lookups, the claim array helpers, claim numbers and the time difference.</summary>
 Public Class HelperTests
 
     <Fact>

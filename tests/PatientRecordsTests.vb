@@ -1,4 +1,4 @@
-''' <summary>J4, J6, J12, J15: receipt images, patient alerts, the Google sync queue and insurance names in the database.</summary>
+''' <summary>Receipt images, patient alerts, the Google sync queue and insurance names in the database.</summary>
 Public Class PatientRecordsTests
 
     Public Sub New()

@@ -2,7 +2,7 @@ Imports C1.Win.C1Command
 Imports melralin.solutions.chirowrite.patient
 Imports melralin.solutions.swfrmBase
 
-''' <summary>J2: patient tabs in the main tab strip (a real C1DockingTab as gMdiMainTab).</summary>
+''' <summary>Patient tabs in the main tab strip (a real C1DockingTab as gMdiMainTab).</summary>
 Public Class PatientTabTests
 
     Private Class QuickSummary

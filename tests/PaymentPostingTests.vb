@@ -1,7 +1,7 @@
 Imports System.Globalization
 
 ''' <summary>
-''' J16: posting an insurer (or patient) payment to a claim line. Calc level 0 keeps the running
+''' Posting an insurer (or patient) payment to a claim line. Calc level 0 keeps the running
 ''' amounts on the claim row (InsurancePaymentTrans); above 0 they live on the line and the claim
 ''' totals are summed from the lines (InsurancePaymentTransVer1 through UpdateClaimBalances).
 ''' Payment 1 (patient 5, case 3, paid 2026-02-20) is on claim 1 and paid by insurance payment 1

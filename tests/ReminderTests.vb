@@ -1,4 +1,4 @@
-''' <summary>J7: the e-mail reminder ends at the mail component's refused licence and is logged as failed.</summary>
+''' <summary>The e-mail reminder ends at the mail component's refused licence and is logged as failed.</summary>
 Public Class ReminderTests
     Implements IDisposable
 

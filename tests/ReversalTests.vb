@@ -1,5 +1,5 @@
 ''' <summary>
-''' J17: reversing a posted claim transaction (insurance_payment_distribution row) puts its amount
+''' Reversing a posted claim transaction (insurance_payment_distribution row) puts its amount
 ''' back on the claim or its lines, reopens the claim, audits and deletes the row; and a reversed
 ''' line is repaired from the distribution sums.
 ''' </summary>

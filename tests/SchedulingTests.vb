@@ -1,4 +1,4 @@
-''' <summary>J1, J8, J9, J10, J24, J25: the scheduling jobs against the SQL Server stand-in.</summary>
+''' <summary>The scheduling jobs against the SQL Server stand-in.</summary>
 Public Class SchedulingTests
 
     Public Sub New()

@@ -1,4 +1,4 @@
-''' <summary>J18: reminders texted through TouchSMS and logged; replies, delivery reports and the account check.</summary>
+''' <summary>Reminders texted through TouchSMS and logged; replies, delivery reports and the account check.</summary>
 Public Class TouchSmsTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>J19, J20: reminders texted through Twilio or queued for confirmation; receipts, replies and the account check.</summary>
+''' <summary>Reminders texted through Twilio or queued for confirmation; receipts, replies and the account check.</summary>
 Public Class TwilioTests
     Implements IDisposable
 
