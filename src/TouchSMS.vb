@@ -84,7 +84,6 @@ Public Class TouchSMS
         Dim responseString As String = ""
         Dim URI As String = ""
         Dim FDRResponse As TOuchSMS_JSON_OBJ
-        Dim stringRef As String = ""
 
         URI = "https://platform.touchsms.com.au/rest/v1/messages"
         params = "number=" & WebUtility.UrlEncode(number) & "&message=" & WebUtility.UrlEncode(message)

@@ -48,7 +48,6 @@ Partial Public Class globals
         Dim dTotal As Decimal
         Dim nPrevPatientId As Integer
         Dim nPrevInsuranceId As Integer
-        Dim nPrevCaseId As Integer
         Dim nPrevProviderId As Integer
         Dim nPrevPaymentId As Integer
         Dim nClaimId As Integer
@@ -60,7 +59,6 @@ Partial Public Class globals
         Dim MaxItemsPerClaim As Integer = 48 'to help reduce the risk of truncating the prescribed_drugs field, etc   
         Dim PaymentsPosted As New ArrayList
         Dim ClaimPaymentIds As New ArrayList
-        Dim nPatBalance As Decimal
         Dim sPaymentIdString As String = ""
 
         'If we are creating a new claim, make sure that we are not currently running
@@ -305,7 +303,6 @@ Partial Public Class globals
         Dim Balance As Decimal
         Dim InsBalance As Decimal
         Dim Ids As String = ""
-        Dim bUpdatedCopay As Boolean
         Dim I As Integer
 
         Balance = TotalAmt
@@ -367,7 +364,6 @@ Partial Public Class globals
                 sql = "update patient_payment_detail set allocated_to_claim = 'Y', allocated_to_claim_id = " & nClaimId.ToString & _
                     " where payment_id = " & intNullToEmpty(oDr.Item("payment_id")).ToString & " and ins_resp_type = 'Copay' "
                 dbHelper.ExecuteNonQuery(gDBConnection3, CommandType.Text, sql)
-                bUpdatedCopay = True
             End While
             oDr.Close()
 

@@ -27,7 +27,6 @@ Partial Public Class globals
         blnResult = False
         Dim reader As SqlDataReader
         Dim reader_Insu As SqlDataReader
-        Dim blnUnabletoWorkDate1 As Boolean
         Dim PatientDOB As Boolean
         Dim blnServices As Boolean
         Dim strPhoneNo As String
@@ -282,19 +281,13 @@ Partial Public Class globals
                 If Not blnDiagError Then
                     InsertClaimError(ListOfClaims(i), "Diagnoses are missing", blnResult)
                 End If
-                ' These Dim statements have initializers, so ServiceTotal, units and
+                ' These Dim statements have initializers, so ServiceTotal and
                 ' logChargeExists restart at zero or False for every claim.
                 Dim ItemAmt As Decimal = 0.0
                 Dim ItemUnits As Integer
-                Dim units As Integer = 0
                 Dim ServiceTotal As Decimal = 0.0
 
-                Dim intUnits As Integer = 0
-
-                Dim CptDesc As String = ""
-
                 Dim logChargeExists As Boolean = False
-                blnUnabletoWorkDate1 = False
 
                 ''check for charges
                 strSQL = "Select cpt.cpt_code, cpt.description, pd.amt, pd.units, pp.office_id" _

@@ -121,8 +121,6 @@ Partial Public Class globals
             Dim twilioMessage As New Twilio.ConfirmationRequestResponse
             Dim twilioConfirmationRequestResponses As New List(Of Twilio.ConfirmationRequestResponse)
             Dim dtNow = Now.ToString("u").Substring(0, 19)
-            Dim strResponseBody As String = ""
-            Dim strRawResponseBody As String = ""
             ' This picks replies that arrived after a request was created, for patients who have a
             ' 'waiting' request on a future appointment.
             sqlstring = "SELECT sms.msg_content as response, p.mobile_phone_1 as mobile, sms.msg_id "

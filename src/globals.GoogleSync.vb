@@ -12,7 +12,6 @@ Imports System.Data.SqlClient
 Partial Public Class globals
 
     Public Shared Sub RunGoogleSyncAdd(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal AppointmentStartTime As String, ByVal AppointmentEndTime As String)
-        Dim succeeded As Boolean
         Dim p As New ProcessStartInfo
         Dim strCalendarName As String
 
@@ -30,15 +29,13 @@ Partial Public Class globals
             LogErrorToFile("START GoogleSync")
             LogErrorToFile(p.FileName)
             LogErrorToFile(p.Arguments)
-            ' Process.Start returns once the tool is launched, so success here means only that it
+            ' Process.Start returns once the tool is launched, so getting here means only that it
             ' started, not that the calendar changed.
             Process.Start(p)?.Dispose()
 
-            succeeded = True
             Return
         Catch ex As Exception
             MessageBox.Show("Failed. Could not sync to user's google calendar. Error G0001" & vbCrLf & ex.ToString)
-            succeeded = False
             Return
         Finally
             p = Nothing
@@ -52,7 +49,6 @@ Partial Public Class globals
     End Sub
 
     Public Shared Sub RunGoogleSyncDelete(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal ExternalId As String)
-        Dim succeeded As Boolean
         Dim p As New ProcessStartInfo
         Dim strCalendarName As String
 
@@ -68,11 +64,9 @@ Partial Public Class globals
             LogErrorToFile(p.Arguments)
             Process.Start(p)?.Dispose()
 
-            succeeded = True
             Return
         Catch ex As Exception
             MessageBox.Show("Failed. Could not sync to user's google calendar. Error G0003" & vbCrLf & ex.ToString)
-            succeeded = False
             Return
         Finally
             p = Nothing
@@ -115,7 +109,6 @@ Partial Public Class globals
     End Function
 
     Public Shared Sub QueueGoogleSyncAdd(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal AppointmentStartTime As String, ByVal AppointmentEndTime As String)
-        Dim succeeded As Boolean
         Dim strCalendarName As String
         Dim sql As String
         Dim arguments As String
@@ -153,11 +146,9 @@ Partial Public Class globals
                 cmd.ExecuteNonQuery()
             End Using
 
-            succeeded = True
             Return
         Catch ex As Exception
             MessageBox.Show("Could not update google queue. Error G0004" & vbCrLf & ex.ToString)
-            succeeded = False
             Return
         Finally
             ' Close is allowed on a connection that never opened, so this is fine when Open or
@@ -167,7 +158,6 @@ Partial Public Class globals
     End Sub
 
     Public Shared Sub QueueGoogleSyncDelete(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal ExternalId As String)
-        Dim succeeded As Boolean
         Dim strCalendarName As String
         Dim sql As String
         Dim arguments As String
@@ -204,11 +194,9 @@ Partial Public Class globals
                 cmd.ExecuteNonQuery()
             End Using
 
-            succeeded = True
             Return
         Catch ex As Exception
             MessageBox.Show("Could not update google queue. Error G0005" & vbCrLf & ex.ToString)
-            succeeded = False
             Return
         Finally
             cn.Close()

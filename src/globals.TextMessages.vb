@@ -45,7 +45,6 @@ Partial Public Class globals
         Dim ret As Boolean
         Dim success As Boolean
         Dim errorLog As String = ""
-        Dim nickname As String = ""
         Dim errMessage As String
         Dim internetConnection As New SqlConnection
         Dim sms As New TouchSMS(gTouchSMS_User, gTouchSMS_Pass)
@@ -206,7 +205,6 @@ Partial Public Class globals
     ''' existing and 8 new give 48, which returns True.
     ''' </summary>
     Private Shared Function ToManyItemsForCurrentClaim(ByVal PaymentId As Object, ByVal ItemCount As Object) As Boolean
-        Dim ret As Boolean
         Dim iMaxItems As Integer
         Dim dReader As SqlDataReader
         Dim sSql As String = " Select count(*) from patient_payment a, patient_payment_detail b "
@@ -231,7 +229,6 @@ Partial Public Class globals
         Dim ret As Boolean
         Dim success As Boolean
         Dim errorLog As String = ""
-        Dim nickname As String = ""
         Dim errMessage As String
         Dim internetConnection As New SqlConnection
         Dim sms As New Twilio(gTwilioAccountSID, gTwilioAuthToken)

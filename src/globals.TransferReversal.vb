@@ -21,7 +21,6 @@ Partial Public Class globals
         Dim PrevLevel As String = ""
         Dim tran_amt As Decimal
         Dim AuditString As String
-        Dim ClaimLevel As Integer
         Dim PatientClaimNo As Integer
         Dim tblName As String
         Dim sqlWhere As String

@@ -569,7 +569,6 @@ Partial Public Class globals
   Public Shared Sub AddNewTabPage(ByVal CreatedForm As Object, ByVal tabName As String, ByVal patientId As Integer, ByVal CreateInCurrentSelectedTab As Boolean)
     Dim tabExists As Boolean
     Dim tabId As Integer = 0
-    Dim gTabColor As Color
 
     If patientId <> 0 Then
       For Each tab As C1.Win.C1Command.C1DockingTabPage In gMdiMainTab.TabPages

@@ -30,7 +30,6 @@ Public Class Twilio
         Dim strParameters As String = ""
         Dim sResult As String = ""
         Dim sRequestUrl As String
-        Dim sMsgContent As String = ""
         Dim sAppConfirmationMsg As String = ""
 
 
