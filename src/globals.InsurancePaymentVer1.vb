@@ -38,31 +38,31 @@ Partial Public Class globals
        ByVal AllowedAmt As Decimal _
        )
 
-        Dim sSQL As String, sSQLa As String
+        Dim sSQL As String, sPaymentTable As String
         Dim sColPrefix As String = "ins1_"
-        Dim oAdminDR As SqlDataReader
+        Dim oDr As SqlDataReader
         Dim nInsurerId As Integer
         Dim bPatientPortion As Boolean
         Dim bTransferInTotal As Boolean
-        Dim sTransCode As String
-        Dim sDetailCol As String
-        Dim sParty As String = "S"
-        Dim sInsuranceId As String = "2"
+        Dim sAdjustCode As String
+        Dim sPaymentCode As String
+        Dim sNextLevel As String = "S"
+        Dim sNextInsuranceNo As String = "2"
         Dim sSetToFiledClaim As String = ""
         Dim nInsBalance As Decimal, nInsPayments As Decimal, nInsDueAmt As Decimal
         Dim nFixedBalance As Decimal, nFixedDueAmt As Decimal
         Dim nPatBalance As Decimal, nPatPayments As Decimal, nPatDueAmt As Decimal
-        Dim nTotalSince As Decimal
+        Dim nPatTotal As Decimal
         Dim sIncreaseDecrease As String = ""
         Dim nPatientId As Integer
-        Dim nDiff As Decimal, nPayment As Decimal
+        Dim nDiff As Decimal, nFinalInsBalance As Decimal
         Dim nPatDecrement As Decimal, nPatBalDecrement As Decimal, nPatPayDecrement As Decimal
-        Dim nPatBalanceOrig As Decimal
+        Dim nNewPatDueAmt As Decimal
         Dim dPaymentDt As Date
         Dim nCaseId As Integer
         Dim sTransType As String
-        Dim sWhereA As String
-        Dim sWhereB As String
+        Dim sDetailRow As String
+        Dim sDetailWhere As String
 
         ' Quotes are doubled once here because these values are concatenated into SQL literals.
         ' Callers must pass unescaped text, or the stored value gains extra quotes.
@@ -75,39 +75,39 @@ Partial Public Class globals
         ' DetailId. The read below and the deductible record always use DetailId whatever the
         ' level.
         If PaymentLevel = -1 Then
-            sWhereA = "null"
-            sSQLa = "patient_payment"
-            sWhereB = ""
+            sDetailRow = "null"
+            sPaymentTable = "patient_payment"
+            sDetailWhere = ""
         Else
-            sWhereA = DetailId.ToString
-            sSQLa = "patient_payment_detail"
-            sWhereB = " and detail_id = " & sWhereA
+            sDetailRow = DetailId.ToString
+            sPaymentTable = "patient_payment_detail"
+            sDetailWhere = " and detail_id = " & sDetailRow
         End If
 
         ' Defaults describe a primary payment. Both "S" and "T" use the ins2_ columns and move the
         ' claim to level "T" and insurance_id3. A primary payment moves the claim to level "S" and
         ' insurance_id2.
-        sDetailCol = "PrimInsPayment"
-        sTransCode = "PrimInsAdjust"
+        sPaymentCode = "PrimInsPayment"
+        sAdjustCode = "PrimInsAdjust"
         If InsuranceLevel = "S" Then
-            sDetailCol = "SecInsPayment"
-            sTransCode = "SecInsAdjust"
+            sPaymentCode = "SecInsPayment"
+            sAdjustCode = "SecInsAdjust"
             sColPrefix = "ins2_"
-            sParty = "T"
-            sInsuranceId = "3"
+            sNextLevel = "T"
+            sNextInsuranceNo = "3"
         End If
         If InsuranceLevel = "T" Then
-            sDetailCol = "TerInsPayment"
-            sTransCode = "TerInsAdjust"
+            sPaymentCode = "TerInsPayment"
+            sAdjustCode = "TerInsAdjust"
             sColPrefix = "ins2_"
-            sParty = "T"
-            sInsuranceId = "3"
+            sNextLevel = "T"
+            sNextInsuranceNo = "3"
         End If
 
         ' Only the trans_code of the payment row changes for patient payments. Adjustments still
         ' use the insurer adjust code.
         If PaymentType = "Patient" Then
-            sDetailCol = "PatientPayment"
+            sPaymentCode = "PatientPayment"
         End If
 
         ' If no row matches, every amount keeps its default of zero and the ids used later stay
@@ -115,41 +115,41 @@ Partial Public Class globals
         sSQL = "select b.pat_due_amt, b.pat_balance, b.ins_due_amt, b.ins_balance, b.fixed_due_amt, b.fixed_balance, b.pat_payments, a.patient_id,a.payment_dt,a.case_id, b.ins_payments "
         sSQL = sSQL & "from patient_payment a, patient_payment_detail b "
         sSQL = sSQL & "where a.payment_id = " & PaymentId.ToString & " and a.payment_id = b.payment_id and detail_id = " & DetailId.ToString
-        oAdminDR = DBHelper.ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
-        If oAdminDR.Read Then
-            nInsDueAmt = decNullToZero(oAdminDR("ins_due_amt"))
-            nInsBalance = decNullToZero(oAdminDR("ins_balance"))
-            nInsPayments = decNullToZero(oAdminDR("ins_payments"))
-            nPatDueAmt = decNullToZero(oAdminDR("pat_due_amt"))
-            nPatBalance = decNullToZero(oAdminDR("pat_balance"))
-            nPatPayments = decNullToZero(oAdminDR("pat_payments"))
-            nFixedDueAmt = decNullToZero(oAdminDR("fixed_due_amt"))
-            nFixedBalance = decNullToZero(oAdminDR("fixed_balance"))
-            nPatientId = intNullToEmpty(oAdminDR("patient_id"))
-            dPaymentDt = dtNullToEmpty(oAdminDR("payment_dt"))
-            nCaseId = intNullToEmpty(oAdminDR("case_id"))
+        oDr = DBHelper.ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
+        If oDr.Read Then
+            nInsDueAmt = decNullToZero(oDr("ins_due_amt"))
+            nInsBalance = decNullToZero(oDr("ins_balance"))
+            nInsPayments = decNullToZero(oDr("ins_payments"))
+            nPatDueAmt = decNullToZero(oDr("pat_due_amt"))
+            nPatBalance = decNullToZero(oDr("pat_balance"))
+            nPatPayments = decNullToZero(oDr("pat_payments"))
+            nFixedDueAmt = decNullToZero(oDr("fixed_due_amt"))
+            nFixedBalance = decNullToZero(oDr("fixed_balance"))
+            nPatientId = intNullToEmpty(oDr("patient_id"))
+            dPaymentDt = dtNullToEmpty(oDr("payment_dt"))
+            nCaseId = intNullToEmpty(oDr("case_id"))
         End If
-        oAdminDR.Close()
+        oDr.Close()
 
         ' The patient's new total is the sum of every entered part. An entered zero still sets
         ' bPatientPortion, which forces pat_due_amt to be recomputed. Example: co-insurance 20,
         ' copay 10, deductible 0 gives 30; against a pat_due_amt of 50 that is a Decrease of 20.
         If PatientCoInsurance > -1 Then
-            nTotalSince = nTotalSince + PatientCoInsurance
+            nPatTotal = nPatTotal + PatientCoInsurance
             bPatientPortion = True
         End If
         If PatientCopay > -1 Then
-            nTotalSince = nTotalSince + PatientCopay
+            nPatTotal = nPatTotal + PatientCopay
             bPatientPortion = True
         End If
         If PatientDeduct > -1 Then
-            nTotalSince = nTotalSince + PatientDeduct
+            nPatTotal = nPatTotal + PatientDeduct
             bPatientPortion = True
         End If
         ' This runs before the deductible handling strips " + deductible", so a "Patient +
         ' deductible" transfer is not part of this total.
         If TransferParty = "Patient" And PaymentType = "Insurance" And TranferAmt > 0 Then
-            nTotalSince = nTotalSince + TranferAmt
+            nPatTotal = nPatTotal + TranferAmt
             bPatientPortion = True
             bTransferInTotal = True
         End If
@@ -157,36 +157,36 @@ Partial Public Class globals
         ' nDiff is always the positive gap. Its direction is kept in sIncreaseDecrease, and an
         ' empty value means the patient amounts are left alone.
         If bPatientPortion Then
-            If nTotalSince <> nPatDueAmt Then
-                If nTotalSince > nPatDueAmt Then
+            If nPatTotal <> nPatDueAmt Then
+                If nPatTotal > nPatDueAmt Then
                     sIncreaseDecrease = "Increase"
-                    nDiff = nTotalSince - nPatDueAmt
+                    nDiff = nPatTotal - nPatDueAmt
                 Else
                     sIncreaseDecrease = "Decrease"
-                    nDiff = nPatDueAmt - nTotalSince
+                    nDiff = nPatDueAmt - nPatTotal
                 End If
             End If
         End If
 
-        ' nPayment becomes the insurer balance written near the end. It is non-zero only for a
+        ' nFinalInsBalance becomes the insurer balance written near the end. It is non-zero only for a
         ' transfer to the current or the next payor. A blank next insurance name never matches
         ' because of the <> "" guard.
         If TransferParty = "Current Payor" Or (TransferParty.Trim = NextInsuranceName.Trim And TransferParty.Trim <> "") Then
-            nPayment = TranferAmt
+            nFinalInsBalance = TranferAmt
         End If
 
         sSQL = "select insurance_id "
         sSQL = sSQL & "from insurance_payments "
         sSQL = sSQL & "where insurance_payment_id = " & InsurancePaymentId.ToString
-        oAdminDR = DBHelper.ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
-        If oAdminDR.Read Then
-            nInsurerId = intNullToEmpty(oAdminDR("insurance_id"))
+        oDr = DBHelper.ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
+        If oDr.Read Then
+            nInsurerId = intNullToEmpty(oDr("insurance_id"))
         End If
-        oAdminDR.Close()
+        oDr.Close()
 
         ' "BULKCURR" sets nInsPayments to 1 so every primary first-payment branch below is
         ' skipped. It also blanks TransferParty, so no transfer row is written and the split
-        ' stores an empty responsible party. nPayment was already computed above, so it stays zero
+        ' stores an empty responsible party. nFinalInsBalance was already computed above, so it stays zero
         ' for this case.
         If TransferParty = "BULKCURR" Then
             nInsPayments = 1
@@ -205,14 +205,14 @@ Partial Public Class globals
             sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
             sSQL = sSQL & "," & ClaimId.ToString
             sSQL = sSQL & "," & PaymentId.ToString
-            sSQL = sSQL & "," & sWhereA
+            sSQL = sSQL & "," & sDetailRow
             ' The "u" format always begins with yyyy-MM-dd whatever the culture, so the first 10
             ' characters give a plain date literal.
             sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
             ' Decimal amounts are written with the current culture's format, so this SQL relies on
             ' a period decimal separator.
             sSQL = sSQL & "'," & PayorPayAmt.ToString
-            sSQL = sSQL & ",'" & sDetailCol
+            sSQL = sSQL & ",'" & sPaymentCode
             sSQL = sSQL & "'," & gnEmployeeId.ToString
             sSQL = sSQL & ",'" & Description
             sSQL = sSQL & "',dbo.offsetdate(" & gTimeOffset.ToString
@@ -223,10 +223,10 @@ Partial Public Class globals
             ' the insurer balance is cleared. Example: due 100, balance 100, pays 80 gives due 80,
             ' balance 0, payments 80.
             If InsuranceLevel = "P" And nInsPayments = 0 Then
-                sSQL = "update " & sSQLa & " set ins_payments = isnull(ins_payments,0) + " & PayorPayAmt.ToString
+                sSQL = "update " & sPaymentTable & " set ins_payments = isnull(ins_payments,0) + " & PayorPayAmt.ToString
                 sSQL = sSQL & ", ins_due_amt = " & PayorPayAmt.ToString
                 sSQL = sSQL & ", ins_balance = 0 "
-                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                 DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                 nInsBalance = 0
             Else
@@ -245,10 +245,10 @@ Partial Public Class globals
                         nInsBalance = 0
                     End If
                 End If
-                sSQL = "update " & sSQLa & " set ins_payments = isnull(ins_payments,0) + " & PayorPayAmt.ToString
+                sSQL = "update " & sPaymentTable & " set ins_payments = isnull(ins_payments,0) + " & PayorPayAmt.ToString
                 sSQL = sSQL & ", ins_due_amt = isnull(ins_due_amt,0) + " & PayorPayAmt.ToString
                 sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & PayorBalanceDecrease.ToString
-                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                 DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             End If
             ' The payment's status is derived from allocated_amt near the end, so the allocation
@@ -267,10 +267,10 @@ Partial Public Class globals
             sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
             sSQL = sSQL & "," & ClaimId.ToString
             sSQL = sSQL & "," & PaymentId.ToString
-            sSQL = sSQL & "," & sWhereA
+            sSQL = sSQL & "," & sDetailRow
             sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
             sSQL = sSQL & "'," & AdjustAmt.ToString
-            sSQL = sSQL & ",'" & sTransCode
+            sSQL = sSQL & ",'" & sAdjustCode
             sSQL = sSQL & "'," & gnEmployeeId.ToString
             sSQL = sSQL & ",'" & Description
             sSQL = sSQL & "',dbo.offsetdate(" & gTimeOffset.ToString
@@ -281,8 +281,8 @@ Partial Public Class globals
             ' write-off grows. PayorPayAmt >= 0 is part of the test because that clearing happened
             ' only when a payment was entered.
             If InsuranceLevel = "P" And nInsPayments = 0 And PayorPayAmt >= 0 Then
-                sSQL = "update " & sSQLa & " set adjust_writeoff = isnull(adjust_writeoff,0) + " & AdjustAmt.ToString
-                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                sSQL = "update " & sPaymentTable & " set adjust_writeoff = isnull(adjust_writeoff,0) + " & AdjustAmt.ToString
+                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                 DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             Else
                 ' Same clamping as the payment: the balance drops by at most what is left, never
@@ -298,9 +298,9 @@ Partial Public Class globals
                         nInsBalance = 0
                     End If
                 End If
-                sSQL = "update " & sSQLa & " set adjust_writeoff = isnull(adjust_writeoff,0) + " & AdjustAmt.ToString
+                sSQL = "update " & sPaymentTable & " set adjust_writeoff = isnull(adjust_writeoff,0) + " & AdjustAmt.ToString
                 sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & AdjustBalanceDecrease.ToString
-                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                 DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             End If
         End If
@@ -327,7 +327,7 @@ Partial Public Class globals
                 sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
                 sSQL = sSQL & "," & ClaimId.ToString
                 sSQL = sSQL & "," & PaymentId.ToString
-                sSQL = sSQL & "," & sWhereA
+                sSQL = sSQL & "," & sDetailRow
                 sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
                 sSQL = sSQL & "'," & PatientDeduct.ToString
                 sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -339,7 +339,7 @@ Partial Public Class globals
                 sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
                 sSQL = sSQL & "," & ClaimId.ToString
                 sSQL = sSQL & "," & PaymentId.ToString
-                sSQL = sSQL & "," & sWhereA
+                sSQL = sSQL & "," & sDetailRow
                 sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
                 sSQL = sSQL & "'," & PatientDeduct.ToString
                 sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -351,7 +351,7 @@ Partial Public Class globals
                 sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
                 sSQL = sSQL & "," & ClaimId.ToString
                 sSQL = sSQL & "," & PaymentId.ToString
-                sSQL = sSQL & "," & sWhereA
+                sSQL = sSQL & "," & sDetailRow
                 sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
                 sSQL = sSQL & "'," & PatientDeduct.ToString
                 sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -404,7 +404,7 @@ Partial Public Class globals
             sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
             sSQL = sSQL & "," & ClaimId.ToString
             sSQL = sSQL & "," & PaymentId.ToString
-            sSQL = sSQL & "," & sWhereA
+            sSQL = sSQL & "," & sDetailRow
             sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
             sSQL = sSQL & "'," & PatientCoInsurance.ToString
             sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -424,7 +424,7 @@ Partial Public Class globals
             sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
             sSQL = sSQL & "," & ClaimId.ToString
             sSQL = sSQL & "," & PaymentId.ToString
-            sSQL = sSQL & "," & sWhereA
+            sSQL = sSQL & "," & sDetailRow
             sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
             sSQL = sSQL & "'," & PatientCopay.ToString
             sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -442,22 +442,22 @@ Partial Public Class globals
             If sIncreaseDecrease = "Increase" Then
                 If InsuranceLevel = "P" Then
                     If PayorPayAmt >= 0 Then
-                        sSQL = "update " & sSQLa & " set pat_due_amt = isnull(pat_due_amt,0) + " & nDiff.ToString
+                        sSQL = "update " & sPaymentTable & " set pat_due_amt = isnull(pat_due_amt,0) + " & nDiff.ToString
                         sSQL = sSQL & ", pat_balance = isnull(pat_balance,0) + " & nDiff.ToString
-                        sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                        sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                         DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                     Else
-                        sSQL = "update " & sSQLa & " set pat_due_amt = isnull(pat_due_amt,0) + " & nDiff.ToString
+                        sSQL = "update " & sPaymentTable & " set pat_due_amt = isnull(pat_due_amt,0) + " & nDiff.ToString
                         sSQL = sSQL & ", pat_balance = isnull(pat_balance,0) + " & nDiff.ToString
                         sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & nDiff.ToString
-                        sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                        sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                         DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                     End If
                 Else
-                    sSQL = "update " & sSQLa & " set pat_due_amt = isnull(pat_due_amt,0) + " & nDiff.ToString
+                    sSQL = "update " & sPaymentTable & " set pat_due_amt = isnull(pat_due_amt,0) + " & nDiff.ToString
                     sSQL = sSQL & ", pat_balance = isnull(pat_balance,0) + " & nDiff.ToString
                     sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & nDiff.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                     DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                 End If
                 sSQL = "declare @nInsurancePaymentDistribId int"
@@ -468,7 +468,7 @@ Partial Public Class globals
                 sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
                 sSQL = sSQL & "," & ClaimId.ToString
                 sSQL = sSQL & "," & PaymentId.ToString
-                sSQL = sSQL & "," & sWhereA
+                sSQL = sSQL & "," & sDetailRow
                 sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
                 sSQL = sSQL & "'," & nDiff.ToString
                 sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -484,8 +484,7 @@ Partial Public Class globals
             ' excess 20 goes to AdjustPatientPaymentToPatientResponsibility.
             If sIncreaseDecrease = "Decrease" Then
                 If InsuranceLevel = "P" Then
-                    ' nPatBalanceOrig is the new patient due amount after the decrease.
-                    nPatBalanceOrig = nPatDueAmt - nDiff
+                    nNewPatDueAmt = nPatDueAmt - nDiff
                     If nPatBalance = 0 Then
                         nPatBalDecrement = 0
                     Else
@@ -499,11 +498,11 @@ Partial Public Class globals
                     If nPatPayments = 0 Then
                         nPatPayDecrement = 0
                     Else
-                        If nPatBalanceOrig >= nPatPayments Then
+                        If nNewPatDueAmt >= nPatPayments Then
                             nPatPayDecrement = 0
                         Else
-                            If nPatPayments > nPatBalanceOrig Then
-                                nPatPayDecrement = nPatPayments - nPatBalanceOrig
+                            If nPatPayments > nNewPatDueAmt Then
+                                nPatPayDecrement = nPatPayments - nNewPatDueAmt
                             Else
                                 If nDiff >= nPatPayments Then
                                     nPatPayDecrement = nPatPayments
@@ -515,10 +514,10 @@ Partial Public Class globals
                     End If
 
                     nPatDecrement = nDiff
-                    sSQL = "update " & sSQLa & " set pat_due_amt = isnull(pat_due_amt,0) - " & nDiff.ToString
+                    sSQL = "update " & sPaymentTable & " set pat_due_amt = isnull(pat_due_amt,0) - " & nDiff.ToString
                     sSQL = sSQL & ", pat_balance = isnull(pat_balance,0) - " & nPatBalDecrement.ToString
                     sSQL = sSQL & ", pat_payments = isnull(pat_payments,0) - " & nPatPayDecrement.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                     DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                     If nPatPayDecrement > 0 Then
                         AdjustPatientPaymentToPatientResponsibility(PaymentId, DetailId, "Decrease", DistribDt, nPatPayDecrement)
@@ -526,9 +525,9 @@ Partial Public Class globals
                 Else
                     ' Non-primary decrease: due and balance both drop by the full gap, and patient
                     ' payments are not touched.
-                    sSQL = "update " & sSQLa & " set pat_due_amt = isnull(pat_due_amt,0) - " & nDiff.ToString
+                    sSQL = "update " & sPaymentTable & " set pat_due_amt = isnull(pat_due_amt,0) - " & nDiff.ToString
                     sSQL = sSQL & ", pat_balance = isnull(pat_balance,0) - " & nDiff.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                     DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                 End If
                 ' The three offset columns record the primary decrease split so it can be traced.
@@ -541,7 +540,7 @@ Partial Public Class globals
                 sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
                 sSQL = sSQL & "," & ClaimId.ToString
                 sSQL = sSQL & "," & PaymentId.ToString
-                sSQL = sSQL & "," & sWhereA
+                sSQL = sSQL & "," & sDetailRow
                 sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
                 sSQL = sSQL & "'," & nDiff.ToString
                 sSQL = sSQL & "," & gnEmployeeId.ToString
@@ -592,7 +591,7 @@ Partial Public Class globals
             sSQL = sSQL & " @nInsurancePaymentDistribId, " & InsurancePaymentId.ToString
             sSQL = sSQL & "," & ClaimId.ToString
             sSQL = sSQL & "," & PaymentId.ToString
-            sSQL = sSQL & "," & sWhereA
+            sSQL = sSQL & "," & sDetailRow
             sSQL = sSQL & ",'" & DistribDt.ToString("u").Substring(0, 10)
             sSQL = sSQL & "'," & TranferAmt.ToString
             sSQL = sSQL & ",'" & Replace(TransferParty, "'", "''")
@@ -606,14 +605,14 @@ Partial Public Class globals
             DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             If TransferParty = "Patient" And PaymentType = "Insurance" Then
                 If InsuranceLevel = "P" Then
-                    sSQL = "update " & sSQLa & " set pat_balance = isnull(pat_balance,0) + " & TranferAmt.ToString
+                    sSQL = "update " & sPaymentTable & " set pat_balance = isnull(pat_balance,0) + " & TranferAmt.ToString
                     sSQL = sSQL & ", pat_due_amt = isnull(pat_due_amt,0) + " & TranferAmt.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                 Else
-                    sSQL = "update " & sSQLa & " set pat_balance = isnull(pat_balance,0) + " & TranferAmt.ToString
+                    sSQL = "update " & sPaymentTable & " set pat_balance = isnull(pat_balance,0) + " & TranferAmt.ToString
                     sSQL = sSQL & ", pat_due_amt = isnull(pat_due_amt,0) + " & TranferAmt.ToString
                     sSQL = sSQL & ", ins_balance = isnull(ins_balance,0) - " & TranferAmt.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                 End If
                 If Not bTransferInTotal Then DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
             End If
@@ -622,9 +621,9 @@ Partial Public Class globals
             ' back to the insurer's balance and due amount.
             If TransferParty = "Current Payor" Or (TransferParty.Trim = NextInsuranceName.Trim And TransferParty.Trim <> "") Then
                 If InsuranceLevel = "P" And PayorPayAmt >= 0 And nInsPayments = 0 Then
-                    sSQL = "update " & sSQLa & " set ins_balance = isnull(ins_balance,0) + " & TranferAmt.ToString
+                    sSQL = "update " & sPaymentTable & " set ins_balance = isnull(ins_balance,0) + " & TranferAmt.ToString
                     sSQL = sSQL & ", ins_due_amt = isnull(ins_due_amt,0) + " & TranferAmt.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                     DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                 End If
             End If
@@ -633,22 +632,22 @@ Partial Public Class globals
                 If PaymentType = "Insurance" Then
                     If InsuranceLevel = "P" Then
                         If PayorPayAmt >= 0 And nInsPayments = 0 Then
-                            sSQL = "update " & sSQLa & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
-                            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                            sSQL = "update " & sPaymentTable & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
+                            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                             DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                         Else
-                            sSQL = "update " & sSQLa & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
-                            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                            sSQL = "update " & sPaymentTable & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
+                            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                             DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                         End If
                     Else
-                        sSQL = "update " & sSQLa & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
-                        sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                        sSQL = "update " & sPaymentTable & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
+                        sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                         DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                     End If
                 Else
-                    sSQL = "update " & sSQLa & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
-                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+                    sSQL = "update " & sPaymentTable & " set writeoff = isnull(writeoff,0) + " & TranferAmt.ToString
+                    sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
                     DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
                 End If
             End If
@@ -660,14 +659,14 @@ Partial Public Class globals
                 sSQL = "select auto_set_secondary_to_filed "
                 sSQL = sSQL & "from insurance "
                 sSQL = sSQL & "where insurance_id = " & nInsurerId.ToString
-                oAdminDR = DBHelper.ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
-                If oAdminDR.Read Then
-                    sSetToFiledClaim = sNullToEmpty(oAdminDR("auto_set_secondary_to_filed"))
+                oDr = DBHelper.ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
+                If oDr.Read Then
+                    sSetToFiledClaim = sNullToEmpty(oDr("auto_set_secondary_to_filed"))
                 End If
-                oAdminDR.Close()
-                sSQL = "update patient_claims set insurance_level = '" & sParty & "', insurance_id" & sInsuranceId & " = " & NextInsuranceId.ToString & ", status = 'Pending' "
+                oDr.Close()
+                sSQL = "update patient_claims set insurance_level = '" & sNextLevel & "', insurance_id" & sNextInsuranceNo & " = " & NextInsuranceId.ToString & ", status = 'Pending' "
                 If sSetToFiledClaim = "Y" Then
-                    sSQL = "update patient_claims set insurance_level = '" & sParty & "', insurance_id" & sInsuranceId & " = " & NextInsuranceId.ToString & ", status = 'Filed' "
+                    sSQL = "update patient_claims set insurance_level = '" & sNextLevel & "', insurance_id" & sNextInsuranceNo & " = " & NextInsuranceId.ToString & ", status = 'Filed' "
                 End If
                 sSQL = sSQL & " where claim_id = " & ClaimId.ToString
                 DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
@@ -675,7 +674,7 @@ Partial Public Class globals
         End If
 
         ' Adjustment codes are written to patient_payment_detail even at header level. There
-        ' sWhereB is empty, so every detail row of the payment is updated. Group 1 must be
+        ' sDetailWhere is empty, so every detail row of the payment is updated. Group 1 must be
         ' complete for any codes to be stored. Each later group is added only when both of its
         ' codes are set.
         If PaymentDetails.GroupCode1 <> "" And PaymentDetails.ReasonCode1 <> "" Then
@@ -698,16 +697,16 @@ Partial Public Class globals
                 sSQL = sSQL & "," & sColPrefix & "adj_group_code_4 = '" & Replace(PaymentDetails.GroupCode4, "'", "''") & "',"
                 sSQL = sSQL & sColPrefix & "adj_reason_code_4 = '" & Replace(PaymentDetails.ReasonCode4, "'", "''") & "'"
             End If
-            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
             DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
         End If
 
-        ' The stored insurer balance ends as nPayment: the transfer amount to the current or next
+        ' The stored insurer balance ends as nFinalInsBalance: the transfer amount to the current or next
         ' payor, else 0. This overrides the balance arithmetic above whenever it differs. Example:
         ' balance 100, payment 70, no transfer gives 0, not 30.
-        If nPayment <> nInsBalance Then
-            sSQL = "update " & sSQLa & " set  ins_balance = " & nPayment.ToString
-            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sWhereB
+        If nFinalInsBalance <> nInsBalance Then
+            sSQL = "update " & sPaymentTable & " set  ins_balance = " & nFinalInsBalance.ToString
+            sSQL = sSQL & " where payment_id = " & PaymentId.ToString & sDetailWhere
             DBHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, sSQL)
         End If
 
