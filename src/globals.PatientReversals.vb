@@ -22,12 +22,12 @@ Partial Public Class globals
         Dim DescrStr As String
         Dim LevelInt As Integer
         Dim lngCaseID As Integer
-        Dim lngInsortanceId As Integer
+        Dim lngInsuranceId As Integer
         Dim lngClaimID As Integer
         Dim lngPaymentID As Integer
         Dim lngDetailID As Integer
         Dim lngPatientClaimNo As Integer
-        Dim lngPaymentClientID As Integer
+        Dim lngClientID As Integer
         Dim decTransAmount As Decimal
         Dim dtTransDate As Date
         Dim strDescription As String = ""
@@ -57,12 +57,12 @@ Partial Public Class globals
             decTransAmount = decNullToZero(drPD.Item("trans_amt"))
             dtTransDate = dtNullToEmpty(drPD.Item("distrib_dt"))
             strDescription = sNullToEmpty(drPD.Item("description"))
-            lngPaymentClientID = intNullToEmpty(drPD.Item("patient_id"))
+            lngClientID = intNullToEmpty(drPD.Item("patient_id"))
             lngCaseID = intNullToEmpty(drPD.Item("case_id"))
             lngPatientClaimNo = intNullToEmpty(drPD.Item("patient_claim_no"))
             StrClaimLevel = sNullToEmpty(drPD.Item("insurance_level"))
             LevelInt = smallintNullToEmpty(drPD.Item("calc_level"))
-            lngInsortanceId = intNullToEmpty(drPD.Item("insurance_id"))
+            lngInsuranceId = intNullToEmpty(drPD.Item("insurance_id"))
         End While
         drPD.Close()
         ' A detail id of 0 means the transaction was posted against the payment as a whole rather
@@ -79,20 +79,20 @@ Partial Public Class globals
         ' deletes the distribution row.
         If TransCode = "PatientDeductible" Then
             StrQuery = StrQuery & "update patient_deductibles set deductible_amt = orig_deductible_amt , claim_id = null "
-            StrQuery = StrQuery & " where patient_id = " & lngPaymentClientID.ToString & " and payment_id = " & lngPaymentID.ToString
+            StrQuery = StrQuery & " where patient_id = " & lngClientID.ToString & " and payment_id = " & lngPaymentID.ToString
             StrQuery = StrQuery & " and detail_id = " & lngDetailID.ToString
-            StrQuery = StrQuery & " and insurance_id = " & lngInsortanceId.ToString
-            dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, (StrQuery))
+            StrQuery = StrQuery & " and insurance_id = " & lngInsuranceId.ToString
+            dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, StrQuery)
         End If
         ' The audit text is built from values read before the delete, because the distribution row
         ' is gone once this method ends.
-        DescrStr = "Claim: " & FormatClaimNumberByLevel(lngPaymentClientID, lngPatientClaimNo, 1, StrClaimLevel.ToString)
+        DescrStr = "Claim: " & FormatClaimNumberByLevel(lngClientID, lngPatientClaimNo, 1, StrClaimLevel)
         DescrStr = DescrStr & vbCrLf & "Description: " & strDescription
         DescrStr = DescrStr & vbCrLf & "Tran Code: " & TransCode
         DescrStr = DescrStr & vbCrLf & "Tran Amt: " & decTransAmount.ToString
         ' The audit entry is written before the delete. If the delete fails, the audit entry still
         ' exists.
-        AuditInsert(0, lngPaymentClientID, lngCaseID, 0, "Reverse Claim Trans", DescrStr, "insurance_payment_distribution", "", "D")
+        AuditInsert(0, lngClientID, lngCaseID, 0, "Reverse Claim Trans", DescrStr, "insurance_payment_distribution", "", "D")
         ' The distribution row is removed by id alone, whether or not the lookup above found
         ' anything.
         StrQuery = "delete from insurance_payment_distribution where insurance_payment_distrib_id = " & InsurancePaymentDistribId.ToString
@@ -157,13 +157,13 @@ Partial Public Class globals
         StrQuery = StrQuery & ", pat_balance = pat_balance + " & decTransAmount.ToString
         StrQuery = StrQuery & ", balance = balance + " & decTransAmount.ToString
         StrQuery = StrQuery & " where claim_id = " & lngClaimID.ToString
-        dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, (StrQuery))
+        dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, StrQuery)
         ' isnull makes an empty pat_payments count as 0, so it becomes the negative of the amount
         ' instead of staying NULL. With a detail id, only that one detail row is changed.
         StrQuery = "update " & PaymentTable & " set pat_payments = isnull(pat_payments,0) - " & decTransAmount.ToString
         StrQuery = StrQuery & " where payment_id = " & lngPaymentID.ToString & PaymentWhere
         dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, StrQuery)
-        DescrStr = "Claim: " & FormatClaimNumberByLevel(lngClientID, lngPatientClaimNo, 1, StrClaimLevel.ToString)
+        DescrStr = "Claim: " & FormatClaimNumberByLevel(lngClientID, lngPatientClaimNo, 1, StrClaimLevel)
         DescrStr = DescrStr & vbCrLf & "Description: " & strDescription
         DescrStr = DescrStr & vbCrLf & "Tran Code: " & TransCode
         DescrStr = DescrStr & vbCrLf & "Tran Amt: " & decTransAmount.ToString
@@ -191,9 +191,9 @@ Partial Public Class globals
         Dim lngInsurancePaymentId As Integer
         Dim PaymentTable As String
         Dim PaymentWhere As String
-        Dim InsuraceBalCorr As Decimal
-        Dim PaymentBalCorr As Decimal
-        Dim PatBalCorr As Decimal
+        Dim PatBalanceOffset As Decimal
+        Dim PatPaymentsOffset As Decimal
+        Dim PatDueAmtOffset As Decimal
         Dim StrTranInsuranceLevel As String = ""
         Dim CurPatDueAmt As Decimal
         Dim CurPatPayments As Decimal
@@ -222,16 +222,14 @@ Partial Public Class globals
             StrClaimLevel = sNullToEmpty(drPD.Item("insurance_level"))
             StrTranInsuranceLevel = sNullToEmpty(drPD.Item("tran_insurance_level"))
             LevelInt = smallintNullToEmpty(drPD.Item("calc_level"))
-            PatBalCorr = decNullToZero(drPD.Item("pat_due_amt_offset"))
-            PaymentBalCorr = decNullToZero(drPD.Item("pat_payments_offset"))
-            InsuraceBalCorr = decNullToZero(drPD.Item("pat_balance_offset"))
+            PatDueAmtOffset = decNullToZero(drPD.Item("pat_due_amt_offset"))
+            PatPaymentsOffset = decNullToZero(drPD.Item("pat_payments_offset"))
+            PatBalanceOffset = decNullToZero(drPD.Item("pat_balance_offset"))
             CurPatBal = decNullToZero(drPD.Item("pat_balance"))
             CurPatPayments = decNullToZero(drPD.Item("pat_payments"))
             CurPatDueAmt = decNullToZero(drPD.Item("pat_due_amt"))
         End While
         drPD.Close()
-        Dim TransAmount As Decimal
-        TransAmount = decTransAmount
         If lngDetailID = 0 Then
             PaymentTable = "patient_payment"
             PaymentWhere = ""
@@ -262,8 +260,8 @@ Partial Public Class globals
                 ' Only a positive amount triggers the follow-up "Decrease" adjustment of the
                 ' patient payment. It uses the same date and amount that were read from the
                 ' distribution row.
-                If TransAmount > 0 Then
-                    AdjustPatientPaymentToPatientResponsibility(lngPaymentID, lngDetailID, "Decrease", dtTransDate, TransAmount)
+                If decTransAmount > 0 Then
+                    AdjustPatientPaymentToPatientResponsibility(lngPaymentID, lngDetailID, "Decrease", dtTransDate, decTransAmount)
                 End If
             Else
                 StrQuery = "update " & PaymentTable & " set pat_due_amt = pat_due_amt + " & decTransAmount.ToString
@@ -293,7 +291,7 @@ Partial Public Class globals
         ' Balances are recomputed here, before the audit entry and the delete. The distribution
         ' row therefore still exists while they are recalculated.
         UpdateClaimBalances(lngClaimID)
-        DescrStr = "Claim: " & FormatClaimNumberByLevel(lngClientID, lngPatientClaimNo, 1, StrClaimLevel.ToString)
+        DescrStr = "Claim: " & FormatClaimNumberByLevel(lngClientID, lngPatientClaimNo, 1, StrClaimLevel)
         DescrStr = DescrStr & vbCrLf & "Description: " & strDescription
         DescrStr = DescrStr & vbCrLf & "Tran Code: " & TransCode
         DescrStr = DescrStr & vbCrLf & "Tran Amt: " & decTransAmount.ToString

@@ -28,7 +28,7 @@ Partial Public Class globals
         Dim tertiary_insurance_id As Integer
         Dim next_insurance_id As Integer
         Dim calc_level As Integer
-        Dim weir_plan_renewal_id As Integer
+        Dim insurance_payment_id As Integer
         Dim writtenoff As Decimal
         Dim TransferTo As String = ""
         Dim CurrentLevel As String = ""
@@ -44,7 +44,7 @@ Partial Public Class globals
         TranReader = dbHelper.ExecuteReader(gDBConnection2, CommandType.Text, strSql)
         With TranReader
             Do While .Read
-                weir_plan_renewal_id = intNullToEmpty(.Item("insurance_payment_id"))
+                insurance_payment_id = intNullToEmpty(.Item("insurance_payment_id"))
                 claim_id = intNullToEmpty(.Item("claim_id"))
                 payment_id = intNullToEmpty(.Item("payment_id"))
                 detail_id = intNullToEmpty(.Item("detail_id"))
