@@ -154,13 +154,13 @@ Partial Public Class globals
             End While
             dr.Close()
 
-            Dim cmdstring As String
+            Dim shortReply As String
             For Each thisResponse In twilioConfirmationRequestResponses
-                cmdstring = ""
+                shortReply = ""
                 Dim reply As String = thisResponse.response
                 If reply.Length > 0 Then
                     reply = reply.Trim
-                    cmdstring = reply
+                    shortReply = reply
 
                     ' Matching against these word lists is case-insensitive. Any other reply is
                     ' left as typed and is ignored below.
@@ -168,13 +168,13 @@ Partial Public Class globals
                     If reply.ToLower = "no" Or reply.ToLower = "nay" Or reply.ToLower = "nah" Or reply.ToLower = "n" Or reply.ToLower = "can't" Or reply.ToLower = "cant" Or reply.ToLower = "not" Or reply.ToLower = "nee" Then reply = "no"
                     'Added code to look for "yes, not ect
                     If reply <> "" And (reply.Length = 4 Or reply.Length = 3) Then
-                        cmdstring = reply
-                        If cmdstring.Length = 4 Then
-                            cmdstring = cmdstring.Substring(0, 3)
-                            If cmdstring.ToLower = "yes" Then reply = "yes"
-                        ElseIf cmdstring.Length = 3 Then
-                            cmdstring = cmdstring.Substring(0, 2)
-                            If cmdstring.ToLower = "no" Then reply = "no"
+                        shortReply = reply
+                        If shortReply.Length = 4 Then
+                            shortReply = shortReply.Substring(0, 3)
+                            If shortReply.ToLower = "yes" Then reply = "yes"
+                        ElseIf shortReply.Length = 3 Then
+                            shortReply = shortReply.Substring(0, 2)
+                            If shortReply.ToLower = "no" Then reply = "no"
                         End If
                     End If
                 End If
@@ -226,9 +226,8 @@ Partial Public Class globals
 
         Dim sqlstring As String = ""
         Dim arlContacts As New ArrayList
-        Dim curErrorMessage1 As String = ""
-        Dim curErrorMessage2 As String = ""
-        Dim curSuccess As Boolean = False
+        Dim sBody As String = ""
+        Dim sSubject As String = ""
         arlContacts.Clear()
 
         ' All three queries skip patients whose reminder_pref is 'None' or whose status is
@@ -314,19 +313,19 @@ Partial Public Class globals
         For Each thisContact As BdayContact In arlContacts
             Try
 
-                curErrorMessage1 = gBirthdayMsg
-                curErrorMessage2 = gBirthdaySubject
+                sBody = gBirthdayMsg
+                sSubject = gBirthdaySubject
 
                 'fill in the fields
-                curErrorMessage2 = curErrorMessage2.Replace("<FirstName>", thisContact.FirstName)
-                curErrorMessage2 = curErrorMessage2.Replace("<FirstLastName>", thisContact.FirstName & " " & thisContact.LastName)
-                curErrorMessage2 = curErrorMessage2.Replace("<TitleLastName>", thisContact.Title & " " & thisContact.LastName)
+                sSubject = sSubject.Replace("<FirstName>", thisContact.FirstName)
+                sSubject = sSubject.Replace("<FirstLastName>", thisContact.FirstName & " " & thisContact.LastName)
+                sSubject = sSubject.Replace("<TitleLastName>", thisContact.Title & " " & thisContact.LastName)
 
-                curErrorMessage1 = curErrorMessage1.Replace("<FirstName>", thisContact.FirstName)
-                curErrorMessage1 = curErrorMessage1.Replace("<FirstLastName>", thisContact.FirstName & " " & thisContact.LastName)
-                curErrorMessage1 = curErrorMessage1.Replace("<TitleLastName>", thisContact.Title & " " & thisContact.LastName)
+                sBody = sBody.Replace("<FirstName>", thisContact.FirstName)
+                sBody = sBody.Replace("<FirstLastName>", thisContact.FirstName & " " & thisContact.LastName)
+                sBody = sBody.Replace("<TitleLastName>", thisContact.Title & " " & thisContact.LastName)
 
-                Dim bSent As Boolean = SendTwilioMessage(thisContact.PatientId, 0, gTwilioNumber, thisContact.MobilePhone, curErrorMessage2, curErrorMessage1, curSuccess, DateTime.MinValue, "", "", "")
+                Dim bSent As Boolean = SendTwilioMessage(thisContact.PatientId, 0, gTwilioNumber, thisContact.MobilePhone, sSubject, sBody, False, DateTime.MinValue, "", "", "")
 
                 ' bday_txt_sent_dt is stamped only after a successful send, and it is what stops a
                 ' second greeting in the same calendar year.
