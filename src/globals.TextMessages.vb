@@ -46,7 +46,7 @@ Partial Public Class globals
         Dim success As Boolean
         Dim errorLog As String = ""
         Dim errMessage As String
-        Dim internetConnection As New SqlConnection
+        Dim objNewConn As New SqlConnection
         Dim sms As New TouchSMS(gTouchSMS_User, gTouchSMS_Pass)
         ' Only the part before the first @ is kept, so "12345@x" becomes "12345".
         If recipient.Contains("@") Then
@@ -61,10 +61,10 @@ Partial Public Class globals
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Subject:" & subject & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("body:" & body & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Opening Connection...")
-        internetConnection = CType(gDBConnection1, ICloneable).Clone()
+        objNewConn = CType(gDBConnection1, ICloneable).Clone()
         ' Opened before the Try, so if opening fails the error goes to the caller and no reminder
         ' row is written.
-        internetConnection.Open()
+        objNewConn.Open()
         Try
             If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Formatting Text to be sent...")
             Dim sSubject As String = Trim(subject)
@@ -89,7 +89,6 @@ Partial Public Class globals
             ret = True
         Catch ex As Exception
             If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Caught an error For PatientId:" & patientId.ToString & "!!!!!!!!!!!...")
-            errMessage = ""
             errMessage = "Failed Reminder: AppointmentId: " & appointmentId.ToString & ", PatientId: " & patientId.ToString & ", Contact: " & recipient.ToString & ", Subject: " & subject.ToString & ", Body: " & body.ToString & ", Sender Id: " & senderId.ToString & ", Recipient: " & recipient.ToString
             errorLog &= errMessage & ". "
             If gSystemDebugLevel > 0 Then
@@ -106,7 +105,7 @@ Partial Public Class globals
             ' picked up again.
             If success Then
                 sSql = "update appointments set reminder_sent='Y' where appointment_id = " & appointmentId.ToString
-                ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
+                ExecuteNonQuery(objNewConn, CommandType.Text, sSql)
             End If
             If gLogEmailTextReminders Then
                 Dim sAppointId As String = "null"
@@ -126,11 +125,11 @@ Partial Public Class globals
                     sErrorLog = "'" & FixQuotesForSql(errorLog) & "'"
                 End If
                 sSql = "insert into scheduler_reminders (message_id, patient_id, appointment_id, recipient, subject, message, message_dt, success, error_log) values (" & sMsgId & "," & sPatId.ToString & "," & sAppointId.ToString & ",'" & recipient & "','" & subject & "','" & body & "', dbo.offsetdate(" & gTimeOffset.ToString & ")," & sSuccess & "," & sErrorLog & ")"
-                ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
+                ExecuteNonQuery(objNewConn, CommandType.Text, sSql)
             End If
-            internetConnection.Close()
-            If Not internetConnection Is Nothing Then
-                internetConnection = Nothing
+            objNewConn.Close()
+            If Not objNewConn Is Nothing Then
+                objNewConn = Nothing
             End If
             If Not sms Is Nothing Then
                 sms = Nothing
@@ -205,7 +204,7 @@ Partial Public Class globals
     ''' existing and 8 new give 48, which returns True.
     ''' </summary>
     Private Shared Function ToManyItemsForCurrentClaim(ByVal PaymentId As Object, ByVal ItemCount As Object) As Boolean
-        Dim iMaxItems As Integer
+        Dim iItemCount As Integer
         Dim dReader As SqlDataReader
         Dim sSql As String = " Select count(*) from patient_payment a, patient_payment_detail b "
         sSql &= " where a.payment_id = " & PaymentId.ToString
@@ -213,11 +212,11 @@ Partial Public Class globals
         dReader = ExecuteReader(gDBConnection2, CommandType.Text, sSql)
 
         While dReader.Read()
-            iMaxItems = intNullToEmpty(dReader(0))
+            iItemCount = intNullToEmpty(dReader(0))
         End While
         dReader.Close()
-        iMaxItems += ItemCount
-        If iMaxItems > 47 Then
+        iItemCount += ItemCount
+        If iItemCount > 47 Then
             Return True
         Else
             Return False
@@ -230,7 +229,7 @@ Partial Public Class globals
         Dim success As Boolean
         Dim errorLog As String = ""
         Dim errMessage As String
-        Dim internetConnection As New SqlConnection
+        Dim objNewConn As New SqlConnection
         Dim sms As New Twilio(gTwilioAccountSID, gTwilioAuthToken)
         Dim sApptTime As String = "null"
         ' Only the part before the first @ is kept, so "12345@x" becomes "12345".
@@ -253,10 +252,10 @@ Partial Public Class globals
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Subject:" & subject & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("body:" & body & "...")
         If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Opening Connection...")
-        internetConnection = CType(gDBConnection1, ICloneable).Clone()
+        objNewConn = CType(gDBConnection1, ICloneable).Clone()
         ' Opened before the Try, so if opening fails the error goes to the caller and no reminder
         ' row is written.
-        internetConnection.Open()
+        objNewConn.Open()
         Try
             If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Formatting Text to be sent...")
             Dim sSubject As String = Trim(subject)
@@ -284,7 +283,6 @@ Partial Public Class globals
             ret = True
         Catch ex As Exception
             If (gLogEmailTextReminders And gSystemDebugLevel) Then LogErrorToFile("Caught an error For PatientId:" & patientId.ToString & "!!!!!!!!!!!...")
-            errMessage = ""
             errMessage = "Failed Reminder: AppointmentId: " & appointmentId.ToString & ", PatientId: " & patientId.ToString & ", Contact: " & recipient.ToString & ", Subject: " & subject.ToString & ", Body: " & body.ToString & ", Sender Id: " & senderId.ToString & ", Recipient: " & recipient.ToString
             errorLog &= errMessage & ". "
             If gSystemDebugLevel > 0 Then
@@ -299,7 +297,7 @@ Partial Public Class globals
             Dim sSql As String
             If success Then
                 sSql = "update appointments set reminder_sent='Y' where appointment_id = " & appointmentId.ToString
-                ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
+                ExecuteNonQuery(objNewConn, CommandType.Text, sSql)
             End If
             If gLogEmailTextReminders Or (gTextConfirmationEnabled And appointmentId > 0) Then
                 Dim sAppointId As String = "null"
@@ -319,7 +317,7 @@ Partial Public Class globals
                     sErrorLog = "'" & FixQuotesForSql(errorLog) & "'"
                 End If
                 sSql = "insert into scheduler_reminders (message_id, patient_id, appointment_id, recipient, subject, message, message_dt, success, error_log) values (" & sMsgId & "," & sPatId.ToString & "," & sAppointId.ToString & ",'" & recipient & "','" & subject & "','" & body & "', dbo.offsetdate(" & gTimeOffset.ToString & ")," & sSuccess & "," & sErrorLog & ")"
-                If gLogEmailTextReminders Then ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
+                If gLogEmailTextReminders Then ExecuteNonQuery(objNewConn, CommandType.Text, sSql)
 
                 ' The confirmation request is queued whether or not reminder logging is on; only
                 ' the log row above depends on it.
@@ -350,13 +348,13 @@ Partial Public Class globals
                     ' request_sent and response_received start at 0, and msg_id is -1 until a
                     ' reply is tied to the request.
                     sSql &= "-1 "   ' no key to be saved with
-                    ExecuteNonQuery(internetConnection, CommandType.Text, sSql)
+                    ExecuteNonQuery(objNewConn, CommandType.Text, sSql)
                 End If
 
             End If
-            internetConnection.Close()
-            If Not internetConnection Is Nothing Then
-                internetConnection = Nothing
+            objNewConn.Close()
+            If Not objNewConn Is Nothing Then
+                objNewConn = Nothing
             End If
             If Not sms Is Nothing Then
                 sms = Nothing
