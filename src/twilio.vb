@@ -26,7 +26,7 @@ Public Class Twilio
     End Function
     Public Function SendMessage(ByVal number As String, ByVal message As String, TwilioNo As String, Optional reference As String = "", Optional ByVal PatientID As Integer = 0, Optional ByVal ApptID As Integer = 0, Optional ByVal ApptTime As DateTime = Nothing, Optional ByVal OfficeNumber As String = "", Optional PatientName As String = "", Optional OfficeName As String = "")
         Dim bResult As Boolean = False
-        Dim Twilio_TimeStamp As Twilio_JSON_OBJ
+        Dim oTwilioJson As Twilio_JSON_OBJ
         Dim strParameters As String = ""
         Dim sResult As String = ""
         Dim sRequestUrl As String
@@ -52,10 +52,10 @@ Public Class Twilio
             End If
             If sResult <> "" Then
                 LogErrorToFile("Formatting response...")
-                Twilio_TimeStamp = JsonConvert.DeserializeObject(Of Twilio_JSON_OBJ)(sResult)
+                oTwilioJson = JsonConvert.DeserializeObject(Of Twilio_JSON_OBJ)(sResult)
             End If
 
-            If sResult <> "" AndAlso Twilio_TimeStamp.error_code = Nothing Then
+            If sResult <> "" AndAlso oTwilioJson.error_code = Nothing Then
                 bResult = True
                 If gLogEmailTextReminders And gSystemDebugLevel Then
                     LogErrorToFile("Success For Reference: " & reference & "...")
@@ -505,7 +505,7 @@ Public Class Twilio
             Using stream As System.IO.Stream = request.GetRequestStream()
                 stream.Write(data, 0, data.Length)
             End Using
-            Dim response As String = request.GetResponse().ToString()
+            Dim response As String
 
             Dim myRes As System.Net.WebResponse = request.GetResponse()
             Dim myReader As New System.IO.StreamReader(myRes.GetResponseStream(), System.Text.Encoding.ASCII)
@@ -659,12 +659,12 @@ Public Class Twilio
         Dim arPatientIds As ArrayList = New ArrayList
         Dim drResult As SqlDataReader
         Dim MobilePhone As String
-        Dim Phone As String
+        Dim sSql As String
         MobilePhone = Replace(Mobile_Phone_1, "+1", "")
         MobilePhone = CLng(MobilePhone).ToString("(###) ###-####")
         arPatientIds.Clear()
-        Phone = "select patient_id from patient where mobile_phone_1 = '" & MobilePhone & "'"
-        drResult = dbHelper.ExecuteReader(TmpConnection, CommandType.Text, Phone)
+        sSql = "select patient_id from patient where mobile_phone_1 = '" & MobilePhone & "'"
+        drResult = dbHelper.ExecuteReader(TmpConnection, CommandType.Text, sSql)
 
         While drResult.Read
             iPatientId = intNullToEmpty(drResult("patient_id"))
@@ -680,9 +680,9 @@ Public Class Twilio
                 End If
                 strPatientArray &= item.ToString
             Next
-            Phone = "select a.patient_id, a.appointment_id from confirmation_request a  "
-            Phone &= "where a.patient_id IN (" & strPatientArray & ") and a.request_status = 'waiting' and a.appt_date > getdate() "
-            drResult = dbHelper.ExecuteReader(TmpConnection, CommandType.Text, Phone)
+            sSql = "select a.patient_id, a.appointment_id from confirmation_request a  "
+            sSql &= "where a.patient_id IN (" & strPatientArray & ") and a.request_status = 'waiting' and a.appt_date > getdate() "
+            drResult = dbHelper.ExecuteReader(TmpConnection, CommandType.Text, sSql)
             While drResult.Read
                 iPatientId = intNullToEmpty(drResult("patient_id"))
                 ApptID = intNullToEmpty(drResult("appointment_id"))
