@@ -83,7 +83,7 @@ Public Class TouchSMS
         Dim params As String = ""
         Dim responseString As String = ""
         Dim URI As String = ""
-        Dim FDRResponse As TOuchSMS_JSON_OBJ
+        Dim smsResponse As TOuchSMS_JSON_OBJ
 
         URI = "https://platform.touchsms.com.au/rest/v1/messages"
         params = "number=" & WebUtility.UrlEncode(number) & "&message=" & WebUtility.UrlEncode(message)
@@ -103,12 +103,12 @@ Public Class TouchSMS
 
             If Not responseString = "" Then
                 LogErrorToFile("Formatting response...")
-                FDRResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
+                smsResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
             End If
 
-            ' An empty response leaves FDRResponse at its default, with code Nothing, so this
+            ' An empty response leaves smsResponse at its default, with code Nothing, so this
             ' test fails and result stays False.
-            If FDRResponse.code = "200" Then
+            If smsResponse.code = "200" Then
                 result = True
                 If (gLogEmailTextReminders And gSystemDebugLevel) Then
                     LogErrorToFile("Success For Reference: " & reference & "...")
@@ -126,8 +126,8 @@ Public Class TouchSMS
         Dim params As String = ""
         Dim responseString As String = ""
         Dim URI As String = ""
-        Dim FDRResponse As TOuchSMS_JSON_OBJ
-        Dim temp() As String
+        Dim smsResponse As TOuchSMS_JSON_OBJ
+        Dim referenceParts() As String
         Dim patient_id As String
         Dim appointment_id As String
         Dim sms_status As String
@@ -146,22 +146,22 @@ Public Class TouchSMS
         Try
             getResponse(URI, params, responseString)
 
-            If Not responseString = "" Then FDRResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
+            If Not responseString = "" Then smsResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
 
-            If FDRResponse.code = "200" Then
+            If smsResponse.code = "200" Then
                 cnnDB = CType(gDBConnection1, ICloneable).Clone()
                 cnnDB.Open()
-                For Each message In FDRResponse.inbounds
+                For Each message In smsResponse.inbounds
                     If Not message.reference = "" Then
                         ' References are expected as "patient_appointment", so "12_345" gives
                         ' patient 12 and appointment 345. A reference without an underscore
                         ' has no appointment part, which is stored as "0" like an empty one.
-                        temp = message.reference.Split("_")
-                        patient_id = temp(0)
+                        referenceParts = message.reference.Split("_")
+                        patient_id = referenceParts(0)
                         ' An empty part, as in "_345", is stored as "0" rather than as an
                         ' empty string.
                         If patient_id = "" Then patient_id = "0"
-                        appointment_id = If(temp.Length > 1, temp(1), "")
+                        appointment_id = If(referenceParts.Length > 1, referenceParts(1), "")
                         If appointment_id = "" Then appointment_id = "0"
                         sms_status = ""
                         content = message.content
@@ -197,8 +197,8 @@ Public Class TouchSMS
                             cmd.Parameters.AddWithValue("@sms_status", sms_status)
                             cmd.ExecuteNonQuery()
                         End Using
-                        Array.Clear(temp, 0, temp.Length)
-                        temp = Nothing
+                        Array.Clear(referenceParts, 0, referenceParts.Length)
+                        referenceParts = Nothing
                     End If
                 Next
             End If
@@ -216,8 +216,8 @@ Public Class TouchSMS
         Dim params As String = ""
         Dim responseString As String = ""
         Dim URI As String = ""
-        Dim FDRResponse As TOuchSMS_JSON_OBJ
-        Dim temp() As String
+        Dim smsResponse As TOuchSMS_JSON_OBJ
+        Dim referenceParts() As String
         Dim patient_id As String
         Dim appointment_id As String
         Dim sms_status As String
@@ -235,9 +235,9 @@ Public Class TouchSMS
         Try
             getResponse(URI, params, responseString)
 
-            If Not responseString = "" Then FDRResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
+            If Not responseString = "" Then smsResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of TOuchSMS_JSON_OBJ)(responseString)
 
-            If FDRResponse.code = "200" Then
+            If smsResponse.code = "200" Then
 
                 If bValidationRoutinOnly Then
                     ' Validation stops once the gateway accepts the request, before any
@@ -248,12 +248,12 @@ Public Class TouchSMS
 
                 cnnDB = CType(gDBConnection1, ICloneable).Clone()
                 cnnDB.Open()
-                For Each message In FDRResponse.reports
+                For Each message In smsResponse.reports
                     If Not message.reference = "" Then
-                        temp = message.reference.Split("_")
-                        patient_id = temp(0)
+                        referenceParts = message.reference.Split("_")
+                        patient_id = referenceParts(0)
                         If patient_id = "" Then patient_id = "0"
-                        appointment_id = If(temp.Length > 1, temp(1), "")
+                        appointment_id = If(referenceParts.Length > 1, referenceParts(1), "")
                         If appointment_id = "" Then appointment_id = "0"
                         sms_status = message.status
                         create_dt = message.created.date.ToString("u").Substring(0, 19)
@@ -273,8 +273,8 @@ Public Class TouchSMS
                             cmd.Parameters.AddWithValue("@create_dt", create_dt)
                             cmd.ExecuteNonQuery()
                         End Using
-                        Array.Clear(temp, 0, temp.Length)
-                        temp = Nothing
+                        Array.Clear(referenceParts, 0, referenceParts.Length)
+                        referenceParts = Nothing
                     End If
                 Next
             End If
@@ -301,37 +301,32 @@ Public Class TouchSMS
             request.Method = "POST"
             ' 240000 ms is a four-minute limit before the request is abandoned.
             request.Timeout = 240000
-            Dim proxy As IWebProxy
             ' The empty proxy makes the request go direct and ignore any system proxy setting.
-            proxy = GlobalProxySelection.GetEmptyWebProxy()
-            request.Proxy = proxy
+            request.Proxy = GlobalProxySelection.GetEmptyWebProxy()
             Dim byteArray As Byte()
-            Dim strParams As String
-            Dim streamWriter As System.IO.Stream
+            Dim dataStream As System.IO.Stream
 
-            strParams = parameters
-
-            byteArray = System.Text.Encoding.UTF8.GetBytes(strParams)
+            byteArray = System.Text.Encoding.UTF8.GetBytes(parameters)
             request.ContentType = "application/x-www-form-urlencoded"
             request.ContentLength = byteArray.Length
-            Dim getAccessToken As String
+            Dim authInfo As String
             ' Basic auth uses the access token as the user name and the token id as the
             ' password, joined by a colon and base64-encoded. Encoding.Default is the
             ' machine's ANSI code page, so non-ASCII characters encode differently on
             ' different machines.
-            getAccessToken = AccessToken & ":" & TokenID
-            getAccessToken = Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(getAccessToken))
-            request.Headers("Authorization") = "Basic " & getAccessToken
-            streamWriter = request.GetRequestStream()
-            streamWriter.Write(byteArray, 0, byteArray.Length)
-            streamWriter.Close()
+            authInfo = AccessToken & ":" & TokenID
+            authInfo = Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(authInfo))
+            request.Headers("Authorization") = "Basic " & authInfo
+            dataStream = request.GetRequestStream()
+            dataStream.Write(byteArray, 0, byteArray.Length)
+            dataStream.Close()
 
             Dim response As System.Net.WebResponse = request.GetResponse()
-            streamWriter = response.GetResponseStream()
-            Dim reader As New System.IO.StreamReader(streamWriter)
+            dataStream = response.GetResponseStream()
+            Dim reader As New System.IO.StreamReader(dataStream)
             Dim responseString As String = reader.ReadToEnd()
             reader.Close()
-            streamWriter.Close()
+            dataStream.Close()
             result = responseString
         Catch ex As Exception
             result = "Error on web service request: " & ex.ToString
@@ -351,24 +346,22 @@ Public Class TouchSMS
             Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(requestURL)
             request.Method = "GET"
             request.Timeout = 240000
-            Dim proxy As IWebProxy
-            proxy = GlobalProxySelection.GetEmptyWebProxy()
-            request.Proxy = proxy
-            Dim streamWriter As System.IO.Stream
+            request.Proxy = GlobalProxySelection.GetEmptyWebProxy()
+            Dim dataStream As System.IO.Stream
             request.ContentType = "application/json"
 
 
-            Dim getAccessToken As String
-            getAccessToken = AccessToken & ":" & TokenID
-            getAccessToken = Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(getAccessToken))
-            request.Headers("Authorization") = "Basic " & getAccessToken
+            Dim authInfo As String
+            authInfo = AccessToken & ":" & TokenID
+            authInfo = Convert.ToBase64String(System.Text.Encoding.Default.GetBytes(authInfo))
+            request.Headers("Authorization") = "Basic " & authInfo
 
             Dim response As System.Net.WebResponse = request.GetResponse()
-            streamWriter = response.GetResponseStream()
-            Dim reader As New System.IO.StreamReader(streamWriter)
+            dataStream = response.GetResponseStream()
+            Dim reader As New System.IO.StreamReader(dataStream)
             Dim responseString As String = reader.ReadToEnd()
             reader.Close()
-            streamWriter.Close()
+            dataStream.Close()
             response.Close()
             result = responseString
         Catch ex As Exception
