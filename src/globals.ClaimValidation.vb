@@ -27,10 +27,10 @@ Partial Public Class globals
         blnResult = False
         Dim reader As SqlDataReader
         Dim reader_Insu As SqlDataReader
-        Dim PatientDOB As Boolean
-        Dim blnServices As Boolean
+        Dim blnNoPatientDOB As Boolean
+        Dim blnProviderFound As Boolean
         Dim strPhoneNo As String
-        Dim blnDiagError As Boolean
+        Dim blnDiagnosesFound As Boolean
         Dim strPayorType As String
         Dim blnMainPractice As Boolean
         Dim strOnsetOrInitialIllness As String
@@ -106,9 +106,9 @@ Partial Public Class globals
                     End If
                     ' Ordinal 2 is date_of_birth in the select list above, so reordering those
                     ' columns changes what this checks.
-                    PatientDOB = reader.IsDBNull(2)
+                    blnNoPatientDOB = reader.IsDBNull(2)
                     ' A year of 1 is treated as no date, the same as a database null.
-                    If PatientDOB = True Or swglobals.dtNullToEmpty(reader.Item("date_of_birth")).Year = 1 Then
+                    If blnNoPatientDOB = True Or swglobals.dtNullToEmpty(reader.Item("date_of_birth")).Year = 1 Then
                         InsertClaimError(ListOfClaims(i), "Patient date of birth is missing", blnResult)
                     End If
                 Loop
@@ -275,10 +275,9 @@ Partial Public Class globals
                 If Not blnFound Then
                     InsertClaimError(ListOfClaims(i), "Insurance Info is missing", blnResult)
                 End If
-                blnDiagError = False
                 ' A False result from ValidateClaimDiagnosis is recorded as missing diagnoses.
-                blnDiagError = ValidateClaimDiagnosis(ListOfClaims(i), ClaimPaymentList)
-                If Not blnDiagError Then
+                blnDiagnosesFound = ValidateClaimDiagnosis(ListOfClaims(i), ClaimPaymentList)
+                If Not blnDiagnosesFound Then
                     InsertClaimError(ListOfClaims(i), "Diagnoses are missing", blnResult)
                 End If
                 ' These Dim statements have initializers, so ServiceTotal and
@@ -369,7 +368,7 @@ Partial Public Class globals
                 If Not blnMainPractice Then
                     InsertClaimError(ListOfClaims(i), "Main Practice was not configured", blnResult)
                 End If
-                blnServices = False
+                blnProviderFound = False
                 ' The provider comes through the case of each payment, so a claim with several
                 ' payments is checked once per payment row.
                 strSQL = "select first_name + ' ' + last_name provider_name, phone1, tax_ein_no, npi from providers p, patient_payment pp, patient_claims_payments cp, cases c where cp.claim_id=" & CInt(ListOfClaims(i)).ToString _
@@ -377,7 +376,7 @@ Partial Public Class globals
                         & " and c.provider_id=p.provider_id"
                 reader = dbHelper.ExecuteReader(swglobals.gDBConnection1, CommandType.Text, strSQL)
                 Do While reader.Read
-                    blnServices = True
+                    blnProviderFound = True
                     ' first_name + ' ' + last_name yields a single space when both names are
                     ' empty, and null when either is null, so both values are treated as a
                     ' missing name.
@@ -390,7 +389,7 @@ Partial Public Class globals
                 Loop
                 reader.Close()
                 ' No row means no payment on the claim led through a case to a provider.
-                If Not blnServices Then
+                If Not blnProviderFound Then
                     InsertClaimError(ListOfClaims(i), "Provider is missing", blnResult)
                 End If
             End If

@@ -13,17 +13,17 @@ Partial Public Class globals
 
     Public Shared Sub RunGoogleSyncAdd(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal AppointmentStartTime As String, ByVal AppointmentEndTime As String)
         Dim p As New ProcessStartInfo
-        Dim strCalendarName As String
+        Dim strTokenPath As String
 
         Try
             ' Each backslash in the token path is doubled before being quoted into the argument
             ' string.
-            strCalendarName = gAccessTokenPath.Replace("\", "\\")
+            strTokenPath = gAccessTokenPath.Replace("\", "\\")
             p.FileName = gApplicationExeDirectory & "googlesync\googleinterface.exe"
             p.WorkingDirectory = gApplicationExeDirectory & "googlesync\"
             ' Concatenating Nothing yields an empty string, so externalid="" is always sent for an
             ' add.
-            p.Arguments = "command=1 file=""" & strCalendarName & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & Nothing & """ appstart=""" & AppointmentStartTime & """ append=""" & AppointmentEndTime & """ debug=""on"""
+            p.Arguments = "command=1 file=""" & strTokenPath & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & Nothing & """ appstart=""" & AppointmentStartTime & """ append=""" & AppointmentEndTime & """ debug=""on"""
             p.WindowStyle = ProcessWindowStyle.Hidden
 
             LogErrorToFile("START GoogleSync")
@@ -50,13 +50,13 @@ Partial Public Class globals
 
     Public Shared Sub RunGoogleSyncDelete(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal ExternalId As String)
         Dim p As New ProcessStartInfo
-        Dim strCalendarName As String
+        Dim strTokenPath As String
 
         Try
-            strCalendarName = gAccessTokenPath.Replace("\", "\\")
+            strTokenPath = gAccessTokenPath.Replace("\", "\\")
             p.FileName = gApplicationExeDirectory & "googlesync\googleinterface.exe"
             p.WorkingDirectory = gApplicationExeDirectory & "googlesync\"
-            p.Arguments = "command=3 file=""" & strCalendarName & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & ExternalId & """ debug=""on"""
+            p.Arguments = "command=3 file=""" & strTokenPath & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & ExternalId & """ debug=""on"""
             p.WindowStyle = ProcessWindowStyle.Hidden
 
             LogErrorToFile("START GoogleSync")
@@ -75,17 +75,17 @@ Partial Public Class globals
 
     Public Shared Function RunGoogleSyncConfig(ByVal ProviderEmail As String) As Boolean
         Dim p As New ProcessStartInfo
-        Dim strCalendarName As String
+        Dim strTokenPath As String
 
         Dim m As New StatusMessage
         m.StartPosition = FormStartPosition.CenterScreen
         m.Show()
 
         Try
-            strCalendarName = gAccessTokenPath.Replace("\", "\\")
+            strTokenPath = gAccessTokenPath.Replace("\", "\\")
             p.FileName = gApplicationExeDirectory & "googlesync\googleinterface.exe"
             p.WorkingDirectory = gApplicationExeDirectory & "googlesync\"
-            p.Arguments = "command=0 file=""" & strCalendarName & """ appointmentid=""0"" email=""" & ProviderEmail & """ externalid=""" & Nothing & """ debug=""on"""
+            p.Arguments = "command=0 file=""" & strTokenPath & """ appointmentid=""0"" email=""" & ProviderEmail & """ externalid=""" & Nothing & """ debug=""on"""
             p.WindowStyle = ProcessWindowStyle.Hidden
 
             LogErrorToFile("START GoogleSync")
@@ -109,7 +109,7 @@ Partial Public Class globals
     End Function
 
     Public Shared Sub QueueGoogleSyncAdd(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal AppointmentStartTime As String, ByVal AppointmentEndTime As String)
-        Dim strCalendarName As String
+        Dim strTokenPath As String
         Dim sql As String
         Dim arguments As String
         Dim syncId As String
@@ -117,15 +117,15 @@ Partial Public Class globals
 
 
         Try
-            strCalendarName = ""
+            strTokenPath = ""
             arguments = ""
             syncId = ""
 
-            strCalendarName = gAccessTokenPath.Replace("\", "\\")
+            strTokenPath = gAccessTokenPath.Replace("\", "\\")
 
             ' Arguments are built before the empty-value substitutions below, so an empty
             ' AppointmentId still reaches the tool as appointmentid="".
-            arguments = "command=1 file=""" & strCalendarName & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & Nothing & """ appstart=""" & AppointmentStartTime & """ append=""" & AppointmentEndTime & """ debug=""on"""
+            arguments = "command=1 file=""" & strTokenPath & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & Nothing & """ appstart=""" & AppointmentStartTime & """ append=""" & AppointmentEndTime & """ debug=""on"""
             syncId = CStr(GetKey("google_sync_queue", "sync_id"))
 
             If ProviderEmail = "" Then ProviderEmail = "null"
@@ -158,7 +158,7 @@ Partial Public Class globals
     End Sub
 
     Public Shared Sub QueueGoogleSyncDelete(ByVal ProviderEmail As String, ByVal AppointmentId As String, ByVal ExternalId As String)
-        Dim strCalendarName As String
+        Dim strTokenPath As String
         Dim sql As String
         Dim arguments As String
         Dim syncId As String
@@ -166,9 +166,9 @@ Partial Public Class globals
         Dim cn As New SqlConnection
 
         Try
-            strCalendarName = gAccessTokenPath.Replace("\", "\\")
+            strTokenPath = gAccessTokenPath.Replace("\", "\\")
 
-            arguments = "command=3 file=""" & strCalendarName & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & ExternalId & """ debug=""on"""
+            arguments = "command=3 file=""" & strTokenPath & """ appointmentid=""" & AppointmentId & """ email=""" & ProviderEmail & """ externalid=""" & ExternalId & """ debug=""on"""
             syncId = CStr(GetKey("google_sync_queue", "sync_id"))
 
             ' An empty ExternalId is stored as NULL in ext_event_id while the argument text keeps
