@@ -87,14 +87,13 @@ Partial Public Class globals
 
     Public Shared Sub SaveReceiptImageToDB(TableId As Integer, TableName As String, ColumnName As String, stream As System.IO.MemoryStream)
         Try
-            Dim myStream As System.IO.MemoryStream = stream
             Dim FileContents() As Byte
             Dim sql As String
             ' The row is always matched on payment_id, whatever TableName is passed.
             sql = "update " + TableName + " set " + ColumnName + " =@pic where payment_id=" + TableId.ToString
-            FileContents = myStream.ToArray()
+            FileContents = stream.ToArray()
             ' The caller's stream is closed by this call.
-            myStream.Close()
+            stream.Close()
             Dim cmd As New System.Data.SqlClient.SqlCommand(sql, swglobals.gDBConnection1)
             cmd.Parameters.Add(New System.Data.SqlClient.SqlParameter("@pic", SqlDbType.Image)).Value = FileContents
             cmd.ExecuteNonQuery()
@@ -123,14 +122,13 @@ Partial Public Class globals
         Try
             sqlStr = ""
 
-            ' Type 1 is check-in, 2 is check-out and 3 is booking; any other value leaves the
-            ' query empty.
+            ' Any other type leaves the query empty.
             Select Case type
-                Case 1
+                Case SchedulerAlertTypeEnum.AlertCheckIn
                     sqlStr = "select alert_on_checkin from patient where patient_id=" + Id.ToString
-                Case 2
+                Case SchedulerAlertTypeEnum.AlertCheckOut
                     sqlStr = "select alert_on_checkout from patient where patient_id=" + Id.ToString
-                Case 3
+                Case SchedulerAlertTypeEnum.AlertOnBookedAppointment
                     sqlStr = "select alert_on_appointment_booked from patient where patient_id=" + Id.ToString
             End Select
 
