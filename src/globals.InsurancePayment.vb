@@ -18,8 +18,8 @@ Partial Public Class globals
         ' These defaults serve a primary payment. Its adjudication codes go to the ins1_ columns,
         ' and a transfer to the next insurance moves the claim to level S with insurance_id2.
         Dim InsNo As String = "ins1_"
-        Dim InsLevel As String = "S"
-        Dim InsId As String = "2"
+        Dim NextLevel As String = "S"
+        Dim NextInsNo As String = "2"
         Dim cmdString As String
 
         Dim PaymentTablename As String
@@ -37,31 +37,31 @@ Partial Public Class globals
             DetPhrase = " and detail_id = " + DetRow
         End If
 
-        Dim PrimInsPayment As String = "PrimInsPayment"
-        Dim PrimInsAdjust As String = "PrimInsAdjust"
+        Dim PaymentCode As String = "PrimInsPayment"
+        Dim AdjustCode As String = "PrimInsAdjust"
 
         ' Secondary and tertiary get the same values: both use the ins2_ columns, and both move
         ' the claim to level T with insurance_id3.
         If (InsuranceLevel = "S") Then
-            PrimInsPayment = "SecInsPayment"
-            PrimInsAdjust = "SecInsAdjust"
+            PaymentCode = "SecInsPayment"
+            AdjustCode = "SecInsAdjust"
 
             InsNo = "ins2_"
-            InsLevel = "T"
-            InsId = "3"
+            NextLevel = "T"
+            NextInsNo = "3"
         End If
         If (InsuranceLevel = "T") Then
-            PrimInsPayment = "TerInsPayment"
-            PrimInsAdjust = "TerInsAdjust"
+            PaymentCode = "TerInsPayment"
+            AdjustCode = "TerInsAdjust"
 
             InsNo = "ins2_"
-            InsLevel = "T"
-            InsId = "3"
+            NextLevel = "T"
+            NextInsNo = "3"
         End If
 
         ' Only the payment code changes for a patient payment. Adjustments keep the insurance
         ' adjust code chosen above.
-        If (PaymentType = "Patient") Then PrimInsPayment = "PatientPayment"
+        If (PaymentType = "Patient") Then PaymentCode = "PatientPayment"
 
         ' This uses >= rather than >, so a zero payment still writes a distribution row with
         ' trans_amt 0. Every other amount below must be strictly positive to be written.
@@ -76,7 +76,7 @@ Partial Public Class globals
             ' The "u" format begins with yyyy-MM-dd, so the first 10 characters give the date
             ' alone and ignore the current culture. Single quotes in free text are doubled so they
             ' don't end the SQL literal.
-            cmdString = cmdString & " @nInsurancePaymentDistribId, " + InsurancePaymentId.ToString + "," + ClaimId.ToString + "," + PaymentId.ToString + "," + DetRow + ",'" + DistribDt.ToString("u").Substring(0, 10) + "'," + PayorPayAmt.ToString + ",'" + PrimInsPayment + "'," + gnEmployeeId.ToString + ",'" + Replace(Description, "'", "''") + "'"
+            cmdString = cmdString & " @nInsurancePaymentDistribId, " + InsurancePaymentId.ToString + "," + ClaimId.ToString + "," + PaymentId.ToString + "," + DetRow + ",'" + DistribDt.ToString("u").Substring(0, 10) + "'," + PayorPayAmt.ToString + ",'" + PaymentCode + "'," + gnEmployeeId.ToString + ",'" + Replace(Description, "'", "''") + "'"
             cmdString = cmdString & ",dbo.offsetdate(" & gTimeOffset.ToString & "),'" & Replace(CptCode, "'", "''") & "')"
             dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, cmdString)
 
@@ -112,7 +112,7 @@ Partial Public Class globals
             cmdString = cmdString & " if @nInsurancePaymentDistribId is null select @nInsurancePaymentDistribId = 0 "
             cmdString = cmdString & " select @nInsurancePaymentDistribId = @nInsurancePaymentDistribId + 1 "
             cmdString = cmdString & " insert into insurance_payment_distribution(insurance_payment_distrib_id,insurance_payment_id,claim_id, payment_id, detail_id, distrib_dt,trans_amt,trans_code, create_employee_id,description, create_dt, cpt_code) values ("
-            cmdString = cmdString & " @nInsurancePaymentDistribId, " + InsurancePaymentId.ToString + "," + ClaimId.ToString + "," + PaymentId.ToString + "," + DetRow + ",'" + DistribDt.ToString("u").Substring(0, 10) + "'," + AdjustAmt.ToString + ",'" + PrimInsAdjust + "'," + gnEmployeeId.ToString + ",'" + Replace(Description, "'", "''") + "'"
+            cmdString = cmdString & " @nInsurancePaymentDistribId, " + InsurancePaymentId.ToString + "," + ClaimId.ToString + "," + PaymentId.ToString + "," + DetRow + ",'" + DistribDt.ToString("u").Substring(0, 10) + "'," + AdjustAmt.ToString + ",'" + AdjustCode + "'," + gnEmployeeId.ToString + ",'" + Replace(Description, "'", "''") + "'"
             cmdString = cmdString & ",dbo.offsetdate(" & gTimeOffset.ToString & "),'" & Replace(CptCode, "'", "''") & "')"
             dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, cmdString)
 
@@ -274,7 +274,7 @@ Partial Public Class globals
             ' this writes level S into insurance_id2; with secondary or tertiary it writes level T
             ' into insurance_id3.
             If (TransferParty.Trim = NextInsuranceName.Trim) And (TransferParty.Trim <> "") Then
-                cmdString = "update patient_claims set insurance_level = '" + InsLevel + "', insurance_id" + InsId + " = " + NextInsuranceId.ToString + ", status = 'Pending' "
+                cmdString = "update patient_claims set insurance_level = '" + NextLevel + "', insurance_id" + NextInsNo + " = " + NextInsuranceId.ToString + ", status = 'Pending' "
                 cmdString = cmdString + " where claim_id = " + ClaimId.ToString
                 dbHelper.ExecuteNonQuery(gDBConnection1, CommandType.Text, cmdString)
             End If
