@@ -8,25 +8,25 @@ Imports melralin.solutions.globals.swglobals
 Partial Public Class globals
 
     Public Shared Sub LoadInsurance()
-        Dim dtblInsurance As SqlClient.SqlDataReader
+        Dim drInsurance As SqlClient.SqlDataReader
         Dim sSQL As String
         Dim NewInsurance As StructInsurances
 
         sSQL = "select insurance_id, name, claims_sent, non_primary_claims_sent,clearinghouse_id from insurance "
-        dtblInsurance = ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
-        While dtblInsurance.Read
-            NewInsurance.InsuranceId = intNullToEmpty(dtblInsurance("insurance_id"))
-            NewInsurance.Name = sNullToEmpty(dtblInsurance("name"))
-            NewInsurance.ClaimsSent = sNullToEmpty(dtblInsurance("claims_sent"))
-            NewInsurance.NonPrimaryClaimsSent = sNullToEmpty(dtblInsurance("non_primary_claims_sent"))
-            NewInsurance.ClearinghouseId = intNullToEmpty(dtblInsurance("clearinghouse_id"))
+        drInsurance = ExecuteReader(gDBConnection2, CommandType.Text, sSQL)
+        While drInsurance.Read
+            NewInsurance.InsuranceId = intNullToEmpty(drInsurance("insurance_id"))
+            NewInsurance.Name = sNullToEmpty(drInsurance("name"))
+            NewInsurance.ClaimsSent = sNullToEmpty(drInsurance("claims_sent"))
+            NewInsurance.NonPrimaryClaimsSent = sNullToEmpty(drInsurance("non_primary_claims_sent"))
+            NewInsurance.ClearinghouseId = intNullToEmpty(drInsurance("clearinghouse_id"))
             ' The list must already exist. Rows are appended and never cleared, so a second load
             ' duplicates entries.
             gInsuranceNames.Add(NewInsurance)
             NewInsurance = Nothing
         End While
 
-        dtblInsurance.Close()
+        drInsurance.Close()
 
     End Sub
 

@@ -381,13 +381,13 @@ Partial Public Class globals
       Dim tmInterval As New TimeSpan
       Dim tmApptInterval As New TimeSpan
       Dim iArrivalAhead As Integer = 0
-      Dim gNewAppointmentId As System.Guid
+      Dim newAppointmentId As System.Guid
       Dim cmd As String
       Dim dr As SqlClient.SqlDataReader
 
-      gNewAppointmentId = System.Guid.NewGuid()
+      newAppointmentId = System.Guid.NewGuid()
 
-      Dim Minutes As Integer
+      Dim SlotsPerHour As Integer
 
       ' The case's provider replaces the default "1"; if several rows come back, the last one read
       ' wins.
@@ -436,23 +436,23 @@ Partial Public Class globals
       End While
       dr.Close()
 
-      ' Minutes is the number of slots in one hour, e.g. a 15-minute interval gives 4. The result
+      ' SlotsPerHour is the number of slots in one hour, e.g. a 15-minute interval gives 4. The result
       ' is rounded to Integer, so an interval that does not divide 60 leaves the end of the hour
       ' without a slot: 25 gives slots at :00, :25 and :50 only. With no interval (no settings
-      ' row) Minutes stays 0 and the walk-in keeps the current time.
-      If tmInterval.TotalMinutes > 0 Then Minutes = 60 / tmInterval.TotalMinutes
+      ' row) SlotsPerHour stays 0 and the walk-in keeps the current time.
+      If tmInterval.TotalMinutes > 0 Then SlotsPerHour = 60 / tmInterval.TotalMinutes
       dtEnd = dtNext
       ' Subtracting minutes and then seconds puts dtEnd at the top of the current hour, the first
       ' candidate slot; milliseconds are not cleared.
       dtEnd = dtEnd.AddMinutes(-CDate(dtNext).ToString("mm"))
       dtEnd = dtEnd.AddSeconds(-CDate(dtNext).ToString("ss"))
       iCounter = 0
-      ' Walks the slots from the top of the hour. The loop runs Minutes + 1 times, so the top of
+      ' Walks the slots from the top of the hour. The loop runs SlotsPerHour + 1 times, so the top of
       ' the next hour is also a candidate. A walk-in is rounded back to the slot just passed when
       ' it arrives within walkin_appointment_variance minutes of it, otherwise forward to the next
       ' slot. Example with 15-minute slots and a variance of 5: 10:03 gives 10:00, 10:07 gives
       ' 10:15. If no slot matches, dtNext keeps the unrounded current time.
-      While iCounter <= Minutes
+      While iCounter <= SlotsPerHour
         If dtNext.TimeOfDay <= dtEnd.TimeOfDay Then
 
           ' dtPrevious starts as the default Date, which is midnight, so a match on the first pass
@@ -480,7 +480,7 @@ Partial Public Class globals
       sPropData = sPropData.Replace("##labelID##", sLabel)
       sPropData = sPropData.Replace("##links##", sProvider)
       sPropData = sPropData.Replace("##category##", "1")
-      sPropData = sPropData.Replace("##guidID##", gNewAppointmentId.ToString())
+      sPropData = sPropData.Replace("##guidID##", newAppointmentId.ToString())
 
       ' The key is drawn before the server picks a branch; a new row uses it as both
       ' appointment_id and recurring_id.
