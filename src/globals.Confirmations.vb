@@ -44,7 +44,7 @@ Partial Public Class globals
                     ' Rows arrive ordered by appointment_id and only the first row per mobile
                     ' number is kept, so each run texts a phone once. For example, two pending
                     ' appointments on one phone send only the lower appointment_id now.
-                    If Not arlPhoneNumbers.Contains(sNullToEmpty(dr("mobile")).ToString) Then
+                    If Not arlPhoneNumbers.Contains(sNullToEmpty(dr("mobile"))) Then
                         'Get values.
                         Dim iPatientId As Integer
                         iPatientId = intNullToEmpty(dr("patient_id"))
@@ -58,16 +58,16 @@ Partial Public Class globals
                         Dim bResponseReceived As Boolean
                         bResponseReceived = booleanNullToEmpty(dr("response_received"))
                         thisConfirmationRequest.response_received = bResponseReceived.ToString
-                        thisConfirmationRequest.response = sNullToEmpty(dr("response")).ToString
-                        thisConfirmationRequest.request_msg = sNullToEmpty(dr("request_msg")).ToString
+                        thisConfirmationRequest.response = sNullToEmpty(dr("response"))
+                        thisConfirmationRequest.request_msg = sNullToEmpty(dr("request_msg"))
                         thisConfirmationRequest.create_dt = dtNullToEmpty(dr("create_dt")).ToString
                         thisConfirmationRequest.response_dt = dtNullToEmpty(dr("response_dt")).ToString
-                        thisConfirmationRequest.mobile = sNullToEmpty(dr("mobile")).ToString
+                        thisConfirmationRequest.mobile = sNullToEmpty(dr("mobile"))
                         thisConfirmationRequest.appt_date = dtNullToEmpty(dr("appt_date")).ToString
-                        thisConfirmationRequest.request_status = sNullToEmpty(dr("request_status")).ToString
+                        thisConfirmationRequest.request_status = sNullToEmpty(dr("request_status"))
 
                         twilioConfirmationRequests.Add(thisConfirmationRequest)
-                        arlPhoneNumbers.Add(sNullToEmpty(dr("mobile")).ToString)
+                        arlPhoneNumbers.Add(sNullToEmpty(dr("mobile")))
                     End If
 
                 End If
@@ -91,7 +91,7 @@ Partial Public Class globals
                     ' until a reply releases them.
                     sqlstring = "UPDATE confirmation_request SET request_sent = 1, request_status = 'waiting' WHERE patient_id = " & twMessage.patient_id.ToString & " AND appointment_id = " & twMessage.appointment_id.ToString & "AND (request_status <> 'complete' or request_status is null) AND request_sent = 0 and appt_date > '" & dtNow & "' ; "
                     sqlstring += "UPDATE confirmation_request SET request_status = 'queued' WHERE patient_id = " & twMessage.patient_id.ToString & " AND appointment_id <> " & twMessage.appointment_id.ToString & " AND (request_status <> 'complete' or request_status is null) AND request_sent = 0 and appt_date > '" & dtNow & "' ; "
-                    sqlstring += "UPDATE confirmation_request SET request_status = 'queued' WHERE mobile = '" & twMessage.mobile.ToString.Replace("'", "''") & "' AND (request_status <> 'complete' or request_status is null) AND request_sent = 0 and appt_date > '" & dtNow & "' ; "
+                    sqlstring += "UPDATE confirmation_request SET request_status = 'queued' WHERE mobile = '" & twMessage.mobile.Replace("'", "''") & "' AND (request_status <> 'complete' or request_status is null) AND request_sent = 0 and appt_date > '" & dtNow & "' ; "
                     dbHelper.ExecuteNonQuery(tConn, CommandType.Text, sqlstring)
                 Catch ex As Exception
                     Console.WriteLine(ex.ToString)
@@ -137,14 +137,14 @@ Partial Public Class globals
 
             While dr.Read()
                 If Not dr.IsDBNull(0) Then
-                    twilioMessage.response = sNullToEmpty(dr("response")).ToString
+                    twilioMessage.response = sNullToEmpty(dr("response"))
                     ' Spaces, periods and exclamation marks are removed before matching, so "Yes
                     ' !" becomes "Yes" and "o.k" becomes "ok". This cleaned text, not the
                     ' normalised yes/no, is what gets saved as the response.
                     Dim cleanBody As String = twilioMessage.response.Replace(" ", "")
                     cleanBody = cleanBody.Replace(".", "")
                     cleanBody = cleanBody.Replace("!", "")
-                    twilioMessage.mobile = sNullToEmpty(dr("mobile")).ToString
+                    twilioMessage.mobile = sNullToEmpty(dr("mobile"))
                     Dim iMsgId As Integer
                     iMsgId = intNullToEmpty(dr("msg_id"))
                     twilioMessage.msg_id = iMsgId.ToString
